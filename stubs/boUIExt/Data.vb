@@ -148,7 +148,7 @@ Public Class DataTable
             For Each loRow As System.Data.DataRow In loSource.Rows
                 Dim loNew = Table.NewRow()
                 For Each loCol As System.Data.DataColumn In Table.Columns
-                    If loSource.Columns.Contains(loCol.ColumnName) Then loNew(loCol) = If(TypeOf loRow(loCol.ColumnName) Is String, Values.FromText(loRow(loCol.ColumnName), loCol.DataType), Convert.ChangeType(loRow(loCol.ColumnName), loCol.DataType))
+                    If loSource.Columns.Contains(loCol.ColumnName) Then loNew(loCol) = If(TypeOf loRow(loCol.ColumnName) Is DBNull, DBNull.Value, Values.FromText(Values.ToText(loRow(loCol.ColumnName)), loCol.DataType))
                 Next
                 Table.Rows.Add(loNew)
             Next

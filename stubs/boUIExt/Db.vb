@@ -8,6 +8,21 @@ Public Module Db
     Public Const Setting As String = "C2_DB"
 
     Private ioConn As MySqlConnection
+    Private ioTrans As MySqlTransaction
+
+    ''' <summary>Runs poWork in one transaction: all of it is stored, or none.</summary>
+    Public Sub InTransaction(ByVal poWork As Action)
+        ioTrans = Connection().BeginTransaction()
+        Try
+            poWork()
+            ioTrans.Commit()
+        Catch
+            ioTrans.Rollback()
+            Throw
+        Finally
+            ioTrans = Nothing
+        End Try
+    End Sub
 
     Public Function Connection() As MySqlConnection
         If ioConn Is Nothing Then
@@ -24,7 +39,7 @@ Public Module Db
     Public Function Query(ByVal psSql As String) As System.Data.DataTable
         Dim loResult As New System.Data.DataTable
         For Each lsStmt In Translate(psSql)
-            Using loCmd As New MySqlCommand(lsStmt, Connection())
+            Using loCmd As New MySqlCommand(lsStmt, Connection(), ioTrans)
                 Using loReader = loCmd.ExecuteReader()
                     If loReader.FieldCount > 0 Then
                         loResult = New System.Data.DataTable
@@ -38,7 +53,7 @@ Public Module Db
 
     ''' <summary>Runs the stand-in's own statement with @p0, @p1... parameters.</summary>
     Public Function Exec(ByVal psSql As String, ParamArray paValues() As Object) As System.Data.DataTable
-        Using loCmd As New MySqlCommand(psSql, Connection())
+        Using loCmd As New MySqlCommand(psSql, Connection(), ioTrans)
             For i = 0 To paValues.Length - 1
                 loCmd.Parameters.AddWithValue("@p" & i, If(paValues(i), DBNull.Value))
             Next

@@ -106,8 +106,8 @@ Public Class BusinessObject
 
     ''' <summary>Inserts (or rewrites) the header and its lines in one transaction.</summary>
     Friend Sub Write(ByVal pbNew As Boolean)
-        Dim loTrans = Db.Connection().BeginTransaction()
-        Try
+        Db.InTransaction(
+            Sub()
             If Kind = "rows" Then
                 Db.Exec("DELETE FROM `" & Header.TableName & "`")
                 For i = 0 To Header.Size - 1
@@ -133,11 +133,7 @@ Public Class BusinessObject
                     Next
                 Next
             End If
-            loTrans.Commit()
-        Catch
-            loTrans.Rollback()
-            Throw
-        End Try
+            End Sub)
     End Sub
 
     ''' <summary>The key of the first record whose header fields match the values typed in find mode.</summary>

@@ -255,6 +255,7 @@ Public Class Matrix
 
     Public Sub SetAutoAddRow(ByVal psColumn As String, ByVal pbOn As Boolean)
         AutoAddColumn = If(pbOn, psColumn, Nothing)
+        If pbOn Then AddAutoRow()
     End Sub
 
     ''' <summary>Adds an empty row unless the last row is still empty.</summary>
