@@ -70,14 +70,14 @@ Public Module Db
     ''' <summary>
     ''' Rewrites what MariaDB lacks: isnull( to ifnull(, top N to limit N, Declare lines to SET
     ''' @a=NULL, Select @a=expr to Select @a:=expr, Exec p @a OUTPUT,1 to CALL p(@a,1). A new
-    ''' statement starts at a line that begins with a statement keyword outside brackets.
+    ''' statement starts at a line that begins with a statement keyword outside brackets and not after union.
     ''' </summary>
     Public Function Translate(ByVal psSql As String) As List(Of String)
         Dim laStmts As New List(Of String)
         Dim lsCur As String = ""
         Dim liDepth As Integer = 0
         For Each lsLine In psSql.Replace(vbCr, "").Split(vbLf)
-            If liDepth = 0 AndAlso StmtStart.IsMatch(lsLine) AndAlso lsCur.Trim <> "" Then
+            If liDepth = 0 AndAlso StmtStart.IsMatch(lsLine) AndAlso lsCur.Trim <> "" AndAlso Not Regex.IsMatch(lsCur, "\bunion(\s+all)?\s*$", RegexOptions.IgnoreCase) Then
                 laStmts.Add(lsCur) : lsCur = ""
             End If
             lsCur &= lsLine & vbLf
@@ -99,6 +99,12 @@ Public Module Db
             Return "CALL " & loMatch.Groups(1).Value & "(" & Regex.Replace(loMatch.Groups(2).Value, "\s+output\b", "", RegexOptions.IgnoreCase).Trim & ")"
         End If
         lsSql = Regex.Replace(lsSql, "(^\s*select\s+|,\s*)(@\w+)\s*=(?!=)", "$1$2:=", RegexOptions.IgnoreCase)
+        ' T-SQL reads a name in OVER (Order by ...) as the column; MariaDB as the alias of that very
+        ' window expression when the two are the same, so such a name is qualified with the FROM table.
+        Dim lsFrom = Regex.Match(lsSql, "\bfrom\s+(\[[^\]]+\]|\w+)", RegexOptions.IgnoreCase).Groups(1).Value
+        lsSql = Regex.Replace(lsSql, "(over\s*\(\s*order\s+by\s+)([^)]*)(\)\s*as\s+\w+\)\s*)(\w+)",
+                              Function(m) m.Groups(1).Value & Regex.Replace(m.Groups(2).Value, "(?<![.\w])" & m.Groups(4).Value & "\b", lsFrom & "." & m.Groups(4).Value) & m.Groups(3).Value & m.Groups(4).Value,
+                              RegexOptions.IgnoreCase)
         loMatch = Regex.Match(lsSql, "^(\s*select\s+)top\s+(\d+)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         If loMatch.Success Then lsSql = loMatch.Groups(1).Value & loMatch.Groups(3).Value.TrimEnd & " limit " & loMatch.Groups(2).Value
         Return lsSql
