@@ -1,5 +1,5 @@
 ''' <summary>The stand-in's T-SQL rewrites, as the add-on's queries use them, run on MariaDB.</summary>
-Public Class DbTests
+Partial Public Class DbTests
     Inherits Fixture
 
     <Fact>
@@ -17,5 +17,14 @@ Public Class DbTests
         Assert.Equal({"select * from [@C2060] limit 1"}, boUIExt.Db.Translate("select top 1 * from [@C2060]").Select(Function(s) s.Trim).ToArray())
         Assert.Equal("CALL P(@a,@b,1)", boUIExt.Db.Translate("Exec P @a OUTPUT,@b OUTPUT,1")(0))
         Assert.Equal("SET @a=NULL,@b=NULL", boUIExt.Db.Translate("declare @a as int,@b nvarchar(20)")(0))
+    End Sub
+End Class
+
+Partial Public Class DbTests
+    <Fact>
+    Public Sub WindowOrderNameThatIsAlsoItsAliasReadsTheColumn()
+        Sql("insert into `@B2065` (DocEntry,LineId,U_Code) values (1,5,'A'),(1,2,'A')")
+        Dim loResult = boUIExt.Db.Query("Select cast(ROW_NUMBER() OVER (Order by LineId) as Int) LineId,LineId U_JsLine From [@B2065] where DocEntry =1")
+        Assert.Equal({"1|2", "2|5"}, loResult.Rows.Cast(Of System.Data.DataRow).Select(Function(r) r(0) & "|" & r(1)).OrderBy(Function(s) s))
     End Sub
 End Class
