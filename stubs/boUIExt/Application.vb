@@ -50,12 +50,10 @@ Public Class ChooseFromListEvent
 End Class
 
 Public Class MenuEvent
-    Public Property MenuUID As String
     Public Property BeforeAction As Boolean
 End Class
 
 Public Class BusinessObjectInfo
-    Public Property FormUID As String
     Public Property BeforeAction As Boolean
     Public Property ActionSuccess As Boolean
 End Class
@@ -71,37 +69,29 @@ Public Class MenuItem
 
     Friend Function Fire(ByVal pbBefore As Boolean) As Boolean
         Dim lbBubble = True
-        RaiseEvent On_Click(New MenuEvent With {.MenuUID = UID, .BeforeAction = pbBefore}, lbBubble)
+        RaiseEvent On_Click(New MenuEvent With {.BeforeAction = pbBefore}, lbBubble)
         Return lbBubble
     End Function
 End Class
 
 Public Class FormParam
     Public Property Value As Object
-    Public Property Permission As BoParamPermission
 End Class
 
 Public Class FormParams
     Private ReadOnly ioParams As New Dictionary(Of String, FormParam)
 
     Public Sub Add(ByVal psName As String, ByVal poValue As Object, ByVal pePermission As BoParamPermission)
-        ioParams(psName) = New FormParam With {.Value = poValue, .Permission = pePermission}
+        ioParams(psName) = New FormParam With {.Value = poValue}
     End Sub
 
     Public Function Item(ByVal psName As String) As FormParam
         Return ioParams(psName)
     End Function
-
-    Friend ReadOnly Property Names As IEnumerable(Of String)
-        Get
-            Return ioParams.Keys
-        End Get
-    End Property
 End Class
 
 Public Class FormCreationParams
     Public Property FormType As String
-    Public Property UniqueID As String
     Public Property Modal As Boolean
     Public Property XmlData As String
     Public ReadOnly Params As New FormParams

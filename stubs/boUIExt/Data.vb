@@ -1,6 +1,5 @@
 ' Stand-in for the ERP client's data sources (DataTable, DBDataSource, UserDataSource, Conditions).
 ' Not the real client: it keeps the rows in memory and reads and writes MariaDB through Db.
-Imports System.Globalization
 
 Public Enum BoDataTableXmlSelect
     dxs_All = 0

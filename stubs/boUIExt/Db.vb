@@ -1,7 +1,5 @@
 ' Stand-in for the ERP client: its link to the company database. The client's SQL server is not
 ' available here, so each query goes to MariaDB, with only the T-SQL rewrites listed in Translate.
-Imports System.Text.RegularExpressions
-Imports MySqlConnector
 
 Public Module Db
     ''' <summary>Name of the environment variable that holds the connection string.</summary>

@@ -306,7 +306,7 @@ Public Class Form
 
     Friend Function FireData(ByVal psEvent As String, ByVal pbBefore As Boolean) As Boolean
         If Ext Is Nothing Then Return True
-        Dim loInfo As New BusinessObjectInfo With {.FormUID = UniqueID, .BeforeAction = pbBefore, .ActionSuccess = Not pbBefore}
+        Dim loInfo As New BusinessObjectInfo With {.BeforeAction = pbBefore, .ActionSuccess = Not pbBefore}
         Dim lbBubble = True
         Select Case psEvent
             Case "Add" : Ext.FireAdd(loInfo, lbBubble)

@@ -409,12 +409,6 @@ Public Class SelectedRows
         List.Clear()
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
     Public Function Item(ByVal piIndex As Integer, ByVal peOrder As BoOrderType) As Integer
         Return List.OrderBy(Function(r) r).ElementAt(piIndex)
     End Function
