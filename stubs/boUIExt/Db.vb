@@ -63,7 +63,7 @@ Public Module Db
         End Using
     End Function
 
-    Private ReadOnly StmtStart As New Regex("^\s*(select|declare|exec|insert|update|delete|set)\b", RegexOptions.IgnoreCase)
+    Private ReadOnly StmtStart As New Regex("^\s*(select|declare|exec)\b", RegexOptions.IgnoreCase)
 
     ''' <summary>
     ''' Rewrites what MariaDB lacks: isnull( to ifnull(, top N to limit N, Declare lines to SET

@@ -233,7 +233,7 @@ Public Class Host
             ElseIf TypeOf loItem.Specific Is Folder Then
                 loText.AppendLine(If(CType(loItem.Specific, Folder).Selected, " selected", ""))
             Else
-                loText.AppendLine(If(loItem.Type = "rect", "", " = " & loItem.Value))
+                loText.AppendLine(If(TypeOf loItem.Specific Is EditText OrElse TypeOf loItem.Specific Is CheckBox, " = " & loItem.Value, ""))
             End If
         Next
         Return loText.ToString()
