@@ -8,47 +8,32 @@ Public Enum BoFormMode
     fm_ADD_MODE = 3
 End Enum
 
+''' <summary>A form's data sources of one kind, by their UID or table name.</summary>
+Public Class KeyedSources(Of T)
+    Friend ReadOnly List As New Dictionary(Of String, T)
+
+    Public Function Item(ByVal psUid As String) As T
+        Return List(psUid)
+    End Function
+
+    Public Function [Get](ByVal psUid As String) As T
+        Return List(psUid)
+    End Function
+End Class
+
 Public Class DataTables
-    Friend ReadOnly List As New Dictionary(Of String, DataTable)
+    Inherits KeyedSources(Of DataTable)
 
     Public Function Add(ByVal psUid As String) As DataTable
         List(psUid) = New DataTable(psUid)
-        Return List(psUid)
-    End Function
-
-    Public Function Item(ByVal psUid As String) As DataTable
-        Return List(psUid)
-    End Function
-
-    Public Function [Get](ByVal psUid As String) As DataTable
-        Return List(psUid)
-    End Function
-End Class
-
-Public Class DBDataSources
-    Friend ReadOnly List As New Dictionary(Of String, DBDataSource)
-
-    Public Function Item(ByVal psTable As String) As DBDataSource
-        Return List(psTable)
-    End Function
-
-    Public Function [Get](ByVal psTable As String) As DBDataSource
-        Return List(psTable)
-    End Function
-End Class
-
-Public Class UserDataSources
-    Friend ReadOnly List As New Dictionary(Of String, UserDataSource)
-
-    Public Function Item(ByVal psUid As String) As UserDataSource
         Return List(psUid)
     End Function
 End Class
 
 Public Class FormDataSources
     Public ReadOnly DataTables As New DataTables
-    Public ReadOnly DBDataSources As New DBDataSources
-    Public ReadOnly UserDataSources As New UserDataSources
+    Public ReadOnly DBDataSources As New KeyedSources(Of DBDataSource)
+    Public ReadOnly UserDataSources As New KeyedSources(Of UserDataSource)
 End Class
 
 ''' <summary>

@@ -40,7 +40,6 @@ Public Class Item
     Public Property Width As Integer
     Public Property Height As Integer
     Public Property Enabled As Boolean = True
-    Public Property Visible As Boolean = True
     Friend Caption As String
     Friend FromPane, ToPane As Integer
     Friend Table, [Alias], Uds As String
@@ -78,7 +77,7 @@ Public Class Item
     ''' <summary>Shown on the current pane.</summary>
     Friend ReadOnly Property OnPane As Boolean
         Get
-            Return Visible AndAlso (FromPane = 0 OrElse (Form.PaneLevel >= FromPane AndAlso Form.PaneLevel <= ToPane))
+            Return FromPane = 0 OrElse (Form.PaneLevel >= FromPane AndAlso Form.PaneLevel <= ToPane)
         End Get
     End Property
 
