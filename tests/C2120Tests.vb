@@ -70,6 +70,17 @@ Public Class C2120Tests
     End Sub
 
     <Fact>
+    Public Sub RefreshWithNoFlaggedOrderLoadsTheOtherLines()
+        Sql("update OWOR set U_C2_Init='N'")
+        Host.Menu("C2120")
+        App.Answers.Enqueue(1)
+        Host.Press("C2120", "27")
+        Assert.Equal(boUIExt.BoFormMode.fm_UPDATE_MODE, App.Forms.Item("C2120").Mode)
+        Assert.Equal({"100"}, Amounts("C2120", "Mtx_10", "LineTtl"))
+        Assert.Empty(Cells("C2120", "Mtx_40", "WoEntry"))
+    End Sub
+
+    <Fact>
     Public Sub OrderRowShowsItsIssuesAndExpenses()
         OpenAndRefresh()
         Assert.Equal({"20", "80"}, Amounts("C2120", "Mtx_50", "LineTtl").OrderBy(Function(a) a))

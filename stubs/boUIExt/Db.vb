@@ -67,7 +67,7 @@ Public Module Db
 
     ''' <summary>
     ''' Rewrites what MariaDB lacks: isnull( to ifnull(, top N to limit N, Declare lines to SET
-    ''' @a=NULL, Select @a=expr to Select @a:=expr, Exec p @a OUTPUT,1 to CALL p(@a,1). A new
+    ''' @a=NULL, Select @a=expr to Select @a:=expr, Exec p @a OUTPUT,1 to CALL p(@a,1), 0and to 0 and. A new
     ''' statement starts at a line that begins with a statement keyword outside brackets and not after union.
     ''' </summary>
     Public Function Translate(ByVal psSql As String) As List(Of String)
@@ -97,6 +97,8 @@ Public Module Db
             Return "CALL " & loMatch.Groups(1).Value & "(" & Regex.Replace(loMatch.Groups(2).Value, "\s+output\b", "", RegexOptions.IgnoreCase).Trim & ")"
         End If
         lsSql = Regex.Replace(lsSql, "(^\s*select\s+|,\s*)(@\w+)\s*=(?!=)", "$1$2:=", RegexOptions.IgnoreCase)
+        ' T-SQL ends a number at the letter that follows it (1=0and is 1=0 and); MariaDB reads 0and as a name.
+        lsSql = Regex.Replace(lsSql, "'[^']*'|(?<![\w@#$.])\d+(?=[a-z_])", Function(m) If(m.Value.StartsWith("'"), m.Value, m.Value & " "), RegexOptions.IgnoreCase)
         ' T-SQL reads a name in OVER (Order by ...) as the column; MariaDB as the alias of that very
         ' window expression when the two are the same, so such a name is qualified with the FROM table.
         Dim lsFrom = Regex.Match(lsSql, "\bfrom\s+(\[[^\]]+\]|\w+)", RegexOptions.IgnoreCase).Groups(1).Value
