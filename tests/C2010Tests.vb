@@ -10,7 +10,7 @@ Public Class C2010Tests
         Host.Menu("C2010")
     End Sub
 
-    ''' <summary>A new item by cost center with CC01 (accounts 6601, 6602; deduction K1) and CC02 (6603).</summary>
+    ''' <summary>A new item by cost center with CC01 (accounts 6601, 6602; deduction K1) and CC02 (6603, from the list).</summary>
     Private Sub AddByCostCenter()
         Host.SetItem("C2010", "Code", "E02")
         Host.Press("C2010", "DstByCC")
@@ -22,7 +22,7 @@ Public Class C2010Tests
         Host.Cell("C2010", "Mtx_50", "Code", 1, "K1")
         Host.Choose("C2010", "Mtx_30", "OcrCode", 2, "CC02")
         Host.Press("C2010", "SFld_10")
-        Host.Cell("C2010", "Mtx_40", "AcctCode", 1, "6603")
+        Host.Choose("C2010", "Mtx_40", "AcctCode", 1, "6603")
         Host.Press("C2010", "1")
     End Sub
 

@@ -119,8 +119,13 @@ Public Class Host
         If Not loMtx.Columns.Item(psCol).Editable OrElse Not loMtx.Columns.Item(psCol).Visible Then Throw New InvalidOperationException("column " & psCol & " is not editable")
         loMtx.SetCell(psCol, piRow, psValue)
         Edited(loItem.Form)
+        Validate(loItem, psCol, piRow)
+    End Sub
+
+    ''' <summary>A matrix cell the user changed: its validate and row validate events, before and after.</summary>
+    Private Sub Validate(ByVal poItem As Item, ByVal psCol As String, ByVal piRow As Integer)
         For Each leType In {BoEventTypes.et_VALIDATE, BoEventTypes.et_ROW_VALIDATE}
-            If loMtx.Fire(Ev(loItem, leType, True, psCol, piRow)) Then loMtx.Fire(Ev(loItem, leType, False, psCol, piRow))
+            If poItem.Specific.Fire(Ev(poItem, leType, True, psCol, piRow)) Then poItem.Specific.Fire(Ev(poItem, leType, False, psCol, piRow))
         Next
     End Sub
 
@@ -147,6 +152,7 @@ Public Class Host
         Edited(loForm)
         loEvent.ItemChanged = True
         loMtx.Fire(loEvent)
+        Validate(loItem, psCol, piRow)
     End Sub
 
     Public Sub DeleteRow(ByVal psForm As String, ByVal psItem As String, ByVal piRow As Integer)
