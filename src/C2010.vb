@@ -415,6 +415,8 @@ Public NotInheritable Class C2010
                 lsWhere = "[U_OcrCode]=""" & isOldCode & """ or [U_OcrCode]=""" & lsOcrCode & """"
                 iodbds_C2011.RemoveRecords(lsWhere)
                 iodbds_C2012.RemoveRecords(lsWhere)
+                ioMtx_20.LoadFromDataSource()
+                ioMtx_10.LoadFromDataSource()
 
                 ioDtDtlAcct.Rows.Clear()
                 ioDtDtlCode.Rows.Clear()
@@ -556,9 +558,6 @@ Public NotInheritable Class C2010
                             lsAcctCode_2 = iodbds_C2012.GetValue("U_OcrName5", i)
                             ioDtDtlAcct.SetValue("U_OcrName5", lsAcctCode_2)
 
-                            ' liRow2 is not reset between the two tables, so LineId numbering
-                            ' continues across them. With three matching account rows numbered 1
-                            ' to 3, the first code row gets LineId 4.
                             ioDtDtlAcct.SetValue("LineId", Convert.ToString(liRow2))
                             liRow2 += 1
                         End If
@@ -567,6 +566,7 @@ Public NotInheritable Class C2010
 
                 ioMtx_10.FlushToDataSource()
 
+                liRow2 = 1
                 liRowCount1 = iodbds_C2011.Size - 1
 
                 For i As Integer = 0 To liRowCount1
@@ -865,6 +865,8 @@ Public NotInheritable Class C2010
             lsWhere = "[U_OcrCode]=""" & lsOcrCode & """"
             iodbds_C2011.RemoveRecords(lsWhere)
             iodbds_C2012.RemoveRecords(lsWhere)
+            ioMtx_20.LoadFromDataSource()
+            ioMtx_10.LoadFromDataSource()
         Else
 
             ' After deletion, the detail tables are emptied so that no details of the deleted
