@@ -880,10 +880,11 @@ and isnull(t10.U_C2_InitType,'5')='4' and t11.BaseType =202"
                         lsAcct = lsValue(0) : lsAcctN = lsValue(1)
                         Decimal.TryParse(lsValue(2), lidTtl)
                     End If
-                    ' The account is always set to the opening account. From the snapshot, only
-                    ' the line total is carried over.
-                    iodbds_C2126.SetValue("U_InvAcct", isbginAcct)
-                    iodbds_C2126.SetValue("U_InvActN", isbginAcN)
+                    ' The account, its name and the line total are carried over from the
+                    ' snapshot; a row that had no account gets the opening account.
+                    If lsAcct.Trim = "" Then lsAcct = isbginAcct : lsAcctN = isbginAcN
+                    iodbds_C2126.SetValue("U_InvAcct", lsAcct)
+                    iodbds_C2126.SetValue("U_InvActN", lsAcctN.Trim)
                     iodbds_C2126.SetValue("U_LineTtl", Convert.ToString(lidTtl))
 
                     ' YSTotal for the order is the sum of its expense rows. It is kept in ioNetDt

@@ -103,7 +103,7 @@ Public Class C2120Tests
         Host.Press("C2120", "27")
         Host.Click("C2120", "Mtx_40", "WoNum", 1)
         Assert.Equal({"30"}, Amounts("C2120", "Mtx_60", "LineTtl"))
-        Assert.Equal({"1901"}, Cells("C2120", "Mtx_60", "InvAcct"))
+        Assert.Equal({"1403"}, Cells("C2120", "Mtx_60", "InvAcct"))
         Assert.Equal({"130"}, Amounts("C2120", "Mtx_40", "Total"))
     End Sub
 
