@@ -267,10 +267,11 @@ Public NotInheritable Class C2123
 
     ''' <summary>
     ''' liOffset is a row of ioDocTypeDt, not a grid row. A negative value clears the journal lines
-    ''' and then only refreshes the matrices.
+    ''' and their source documents and then only refreshes the matrices.
     ''' </summary>
     Private Sub loadJeDt(ByVal liOffset As Integer)
         ioJeDt.Rows.Clear()
+        ioJeDtDoc.Rows.Clear()
         If liOffset >= 0 Then
 
             Dim lsSQL, lsDtXml, lsCode As String
@@ -555,7 +556,7 @@ Public NotInheritable Class C2123
                             iiSelectRow = pVal.Row
                         Else
                             ' Selecting a group title resets the selection state, and loadJeDt(-1)
-                            ' clears the journal lines.
+                            ' clears the journal lines and source documents.
                             liRowIndex = -1
                             loSelRows.Clear()
                             iiIndex = -1

@@ -104,6 +104,7 @@ Public Class C2123Tests
         Assert.Equal({"1403"}, Cells("C2123", "Mtx_20", "AcctCode"))
         Host.Click("C2123", "SMtx_10", "RowsHeader", 3)
         Assert.Empty(Cells("C2123", "Mtx_20", "AcctCode"))
+        Assert.Empty(Cells("C2123", "Mtx_70", "U_TrsType"))
         Assert.False(Host.Click("C2123", "SMtx_10", "RowsHeader", -1))
     End Sub
 
