@@ -11,7 +11,7 @@ CREATE OR REPLACE TABLE `@C2012` (Code VARCHAR(50), LineId INT, U_OcrCode VARCHA
   PRIMARY KEY (Code, LineId));
 CREATE OR REPLACE TABLE `@C2013` (Code VARCHAR(50), LineId INT, U_OcrCode VARCHAR(8), U_OcrName VARCHAR(100), PRIMARY KEY (Code, LineId));
 CREATE OR REPLACE TABLE `@C2020` (Code VARCHAR(50) PRIMARY KEY, Name VARCHAR(100), U_Source VARCHAR(10), U_GetSql TEXT, U_LinkSql TEXT);
-CREATE OR REPLACE TABLE `@C2060` (Code VARCHAR(50) PRIMARY KEY, Name VARCHAR(100), U_DistMtd VARCHAR(10), U_DimCode VARCHAR(10), U_IntPrd INT,
+CREATE OR REPLACE TABLE `@C2060` (Code VARCHAR(50) PRIMARY KEY, Name VARCHAR(100), U_DistMtd VARCHAR(10), U_DimCode VARCHAR(10), U_IntPrd VARCHAR(10),
   U_IntName VARCHAR(100), U_bginAcct VARCHAR(15), U_bginAcN VARCHAR(100), U_UnOutAct VARCHAR(15), U_SQLTxt TEXT);
 CREATE OR REPLACE TABLE `@C2070` (Code VARCHAR(50) PRIMARY KEY, Name VARCHAR(100), U_Factor1 CHAR(1), U_Factor2 CHAR(1), U_Factor3 CHAR(1),
   U_Factor4 CHAR(1), U_Factor5 CHAR(1));
@@ -68,7 +68,7 @@ proc: BEGIN
   DECLARE vDocDate DATE;
   SET OutError = 1;
   IF IFNULL(pMode, 0) <> 1 THEN SET OutError_message = '不支持的处理模式'; LEAVE proc; END IF;
-  SET vPeriod = (SELECT U_IntPrd FROM `@C2060` WHERE Code = 'C2');
+  SET vPeriod = (SELECT NULLIF(U_IntPrd, '') FROM `@C2060` WHERE Code = 'C2');
   IF vPeriod IS NULL THEN SET OutError_message = '期初期间没有设置'; LEAVE proc; END IF;
   SELECT DocEntry, Status, U_DocDate INTO vDocEntry, vStatus, vDocDate FROM `@C2120` ORDER BY DocEntry LIMIT 1;
   IF vDocEntry IS NULL THEN SET OutError_message = '没有期初单据'; LEAVE proc; END IF;

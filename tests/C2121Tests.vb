@@ -23,6 +23,9 @@ Public Class C2121Tests
         Assert.Equal({"2", "1", "2", "1", "1"}, Cells("C2121", "Mtx_20", "U_Status"))
         Assert.Equal("发出商品记账依据,字段为空！", Cells("C2121", "Mtx_20", "U_Message")(0))
         Assert.Equal("仓库02,没有包含在成本组中，请设置！", Cells("C2121", "Mtx_20", "U_Message")(2))
+        Sql("update `@C2060` set U_IntPrd=null")
+        Host.Press("C2121", "20")
+        Assert.Equal("初始化期间,字段为空！", Cells("C2121", "Mtx_20", "U_Message")(1))
     End Sub
 
     <Fact>
