@@ -57,9 +57,10 @@ CREATE OR REPLACE TABLE `@B2062` (DocEntry INT, LineId INT, U_VisOrd INT, U_Code
 CREATE OR REPLACE TABLE `@B2065` (DocEntry INT, LineId INT, U_Code VARCHAR(20), U_TrsType VARCHAR(20), U_BsEntry INT, U_BsNum INT,
   U_DocDate DATE, U_Desc VARCHAR(254), U_LineSts CHAR(1), U_TransId INT, U_Memo VARCHAR(254), U_Ref1 VARCHAR(100),
   U_Ref2 VARCHAR(100), U_Ref3 VARCHAR(100), U_CardCode VARCHAR(15), U_CardName VARCHAR(100), PRIMARY KEY (DocEntry, LineId));
--- Mode 1 rebuilds the opening period's @B2060 document from the opening document (@C2120): per line
--- table one group line and one type line (@B2061), journal lines summed per account and side, each
--- line's U_LineTtl debiting U_InvAcct and crediting U_AcctCode (@B2062), and the source documents (@B2065).
+-- Mode 1 rebuilds the opening types' lines of the opening period's @B2060 document (made when there
+-- is none) from the opening document (@C2120): per line table one group line and one type line
+-- (@B2061), journal lines summed per account and side, each line's U_LineTtl debiting U_InvAcct and
+-- crediting U_AcctCode (@B2062), and the source documents (@B2065). Other lines of the document stay.
 DELIMITER $$
 CREATE OR REPLACE PROCEDURE C2_InitcostAccounting(OUT OutError INT, OUT OutError_message VARCHAR(2000), IN pMode INT)
 proc: BEGIN
@@ -76,27 +77,30 @@ proc: BEGIN
 
   CREATE OR REPLACE TEMPORARY TABLE C2InitLines AS
     SELECT 1 VisOrd, '@C2121' Src, '期初采购收货' Name, U_InvAcct InvAcct, U_AcctCode AcctCode, U_LineTtl LineTtl,
-           U_BsType TrsType, U_BsEntry BsEntry, U_BsNum BsNum, U_DocDate DocDate, U_Memo Memo FROM `@C2121` WHERE DocEntry = vDocEntry
-    UNION ALL SELECT 2, '@C2122', '期初销售交货', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo FROM `@C2122` WHERE DocEntry = vDocEntry
-    UNION ALL SELECT 3, '@C2123', '期初库存调整', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo FROM `@C2123` WHERE DocEntry = vDocEntry
-    UNION ALL SELECT 4, '@C2124', '期初生产领料', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo FROM `@C2124` WHERE DocEntry = vDocEntry
-    UNION ALL SELECT 5, '@C2126', '期初生产费用', U_InvAcct, U_AcctCode, U_LineTtl, '202', U_WoEntry, U_WoNum, vDocDate, U_Memo FROM `@C2126` WHERE DocEntry = vDocEntry;
+           U_BsType TrsType, U_BsEntry BsEntry, U_BsNum BsNum, U_DocDate DocDate, U_Memo Memo, U_CardCode CardCode, U_CardName CardName FROM `@C2121` WHERE DocEntry = vDocEntry
+    UNION ALL SELECT 2, '@C2122', '期初销售交货', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo, U_CardCode, U_CardName FROM `@C2122` WHERE DocEntry = vDocEntry
+    UNION ALL SELECT 3, '@C2123', '期初库存调整', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo, U_CardCode, U_CardName FROM `@C2123` WHERE DocEntry = vDocEntry
+    UNION ALL SELECT 4, '@C2124', '期初生产领料', U_InvAcct, U_AcctCode, U_LineTtl, U_BsType, U_BsEntry, U_BsNum, U_DocDate, U_Memo, U_CardCode, U_CardName FROM `@C2124` WHERE DocEntry = vDocEntry
+    UNION ALL SELECT 5, '@C2126', '期初生产费用', U_InvAcct, U_AcctCode, U_LineTtl, '202', U_WoEntry, U_WoNum, vDocDate, U_Memo, NULL, NULL FROM `@C2126` WHERE DocEntry = vDocEntry;
 
   SET vB2060 = (SELECT DocEntry FROM `@B2060` WHERE Period = vPeriod ORDER BY DocEntry LIMIT 1);
-  IF vB2060 IS NULL THEN SET vB2060 = (SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM `@B2060`); END IF;
-  DELETE FROM `@B2060` WHERE DocEntry = vB2060;
-  DELETE FROM `@B2061` WHERE DocEntry = vB2060;
-  DELETE FROM `@B2062` WHERE DocEntry = vB2060;
-  DELETE FROM `@B2065` WHERE DocEntry = vB2060;
-  INSERT INTO `@B2060` (DocEntry, DocNum, Period, Status) VALUES (vB2060, vB2060, vPeriod, 'O');
+  IF vB2060 IS NULL THEN
+    SET vB2060 = (SELECT IFNULL(MAX(DocEntry), 0) + 1 FROM `@B2060`);
+    INSERT INTO `@B2060` (DocEntry, DocNum, Period, Status) VALUES (vB2060, vB2060, vPeriod, 'O');
+  END IF;
+  DELETE FROM `@B2061` WHERE DocEntry = vB2060 AND U_Code IN ('@C2121', '@C2122', '@C2123', '@C2124', '@C2126');
+  DELETE FROM `@B2062` WHERE DocEntry = vB2060 AND U_Code IN ('@C2121', '@C2122', '@C2123', '@C2124', '@C2126');
+  DELETE FROM `@B2065` WHERE DocEntry = vB2060 AND U_Code IN ('@C2121', '@C2122', '@C2123', '@C2124', '@C2126');
 
+  SET vLine = (SELECT IFNULL(MAX(LineId), 0) FROM `@B2061` WHERE DocEntry = vB2060);
   INSERT INTO `@B2061` (DocEntry, LineId, U_LineType, U_VisOrd, U_Name, U_Object, U_Code)
-    SELECT vB2060, 2 * DENSE_RANK() OVER (ORDER BY VisOrd) - 1, '1', VisOrd, Name, Src, Src FROM (SELECT DISTINCT VisOrd, Name, Src FROM C2InitLines) g;
+    SELECT vB2060, vLine + 2 * DENSE_RANK() OVER (ORDER BY VisOrd) - 1, '1', VisOrd, Name, Src, Src FROM (SELECT DISTINCT VisOrd, Name, Src FROM C2InitLines) g;
   INSERT INTO `@B2061` (DocEntry, LineId, U_LineType, U_VisOrd, U_Name, U_Object, U_Code, U_Memo, U_LineSts, U_DocDate)
-    SELECT vB2060, 2 * DENSE_RANK() OVER (ORDER BY VisOrd), '2', VisOrd, Name, Src, Src, Name, 'O', vDocDate FROM (SELECT DISTINCT VisOrd, Name, Src FROM C2InitLines) g;
+    SELECT vB2060, vLine + 2 * DENSE_RANK() OVER (ORDER BY VisOrd), '2', VisOrd, Name, Src, Src, Name, 'O', vDocDate FROM (SELECT DISTINCT VisOrd, Name, Src FROM C2InitLines) g;
 
+  SET vLine = (SELECT IFNULL(MAX(LineId), 0) FROM `@B2062` WHERE DocEntry = vB2060);
   INSERT INTO `@B2062` (DocEntry, LineId, U_VisOrd, U_Code, U_Name, U_AcctCode, U_AcctName, U_Debit, U_Credit)
-    SELECT vB2060, ROW_NUMBER() OVER (ORDER BY j.VisOrd, j.InvAcct), j.VisOrd, j.Src, j.Name, j.InvAcct, a.AcctName, j.Amt, 0
+    SELECT vB2060, vLine + ROW_NUMBER() OVER (ORDER BY j.VisOrd, j.InvAcct), j.VisOrd, j.Src, j.Name, j.InvAcct, a.AcctName, j.Amt, 0
     FROM (SELECT VisOrd, Src, Name, InvAcct, SUM(LineTtl) Amt FROM C2InitLines GROUP BY VisOrd, Src, Name, InvAcct) j
     LEFT JOIN OACT a ON a.AcctCode = j.InvAcct;
   SET vLine = (SELECT IFNULL(MAX(LineId), 0) FROM `@B2062` WHERE DocEntry = vB2060);
@@ -105,9 +109,11 @@ proc: BEGIN
     FROM (SELECT VisOrd, Src, Name, AcctCode, SUM(LineTtl) Amt FROM C2InitLines GROUP BY VisOrd, Src, Name, AcctCode) j
     LEFT JOIN OACT a ON a.AcctCode = j.AcctCode;
 
-  INSERT INTO `@B2065` (DocEntry, LineId, U_Code, U_TrsType, U_BsEntry, U_BsNum, U_DocDate, U_Desc, U_LineSts)
-    SELECT vB2060, ROW_NUMBER() OVER (ORDER BY VisOrd, TrsType, BsEntry), Src, TrsType, BsEntry, BsNum, DocDate, Memo, 'O'
-    FROM (SELECT VisOrd, Src, TrsType, BsEntry, MAX(BsNum) BsNum, MAX(DocDate) DocDate, MAX(Memo) Memo FROM C2InitLines GROUP BY VisOrd, Src, TrsType, BsEntry) d;
+  SET vLine = (SELECT IFNULL(MAX(LineId), 0) FROM `@B2065` WHERE DocEntry = vB2060);
+  INSERT INTO `@B2065` (DocEntry, LineId, U_Code, U_TrsType, U_BsEntry, U_BsNum, U_DocDate, U_Desc, U_LineSts, U_CardCode, U_CardName)
+    SELECT vB2060, vLine + ROW_NUMBER() OVER (ORDER BY VisOrd, TrsType, BsEntry), Src, TrsType, BsEntry, BsNum, DocDate, Memo, 'O', CardCode, CardName
+    FROM (SELECT VisOrd, Src, TrsType, BsEntry, MAX(BsNum) BsNum, MAX(DocDate) DocDate, MAX(Memo) Memo, MAX(CardCode) CardCode, MAX(CardName) CardName
+          FROM C2InitLines GROUP BY VisOrd, Src, TrsType, BsEntry) d;
   DROP TEMPORARY TABLE C2InitLines;
   SET OutError = 0, OutError_message = '';
 END$$

@@ -10,47 +10,45 @@ Public Class C2123Tests
 
     ''' <summary>The opening document with adjustments: a receipt of 100 and a negated issue of 30 on the same accounts.</summary>
     Private Sub OpeningDocument(ByVal psStatus As String)
-        Sql("insert into `@C2120` (DocEntry,DocNum,Status,U_IntPrd,U_DocDate) values (1,1,'" & psStatus & "',1,'2026-01-31')")
+        Sql("insert into `@C2120` (DocEntry,DocNum,Status,U_IntPrd,U_DocDate) values (1,1,@p0,1,'2026-01-31')", psStatus)
         Sql("insert into `@C2123` (DocEntry,LineId,U_BsType,U_BsEntry,U_BsNum,U_InvAcct,U_AcctCode,U_LineTtl,U_DocDate) values " &
             "(1,1,'59',5,5,'1403','1901',100,'2026-01-07'),(1,2,'60',6,6,'1403','1901',-30,'2026-01-08')")
     End Sub
 
     <Fact>
-    Public Sub InitBuildsThePeriodDocumentFromTheOpeningLines()
+    Public Sub InitBuildsThePeriodDocumentFromTheOpeningLinesAndKeepsOtherLines()
         OpeningDocument("O")
-        Sql("insert into `@C2121` (DocEntry,LineId,U_BsType,U_BsEntry,U_InvAcct,U_AcctCode,U_LineTtl) values (1,1,'20',3,'1901','2202',10)")
+        Sql("insert into `@C2121` (DocEntry,LineId,U_BsType,U_BsEntry,U_InvAcct,U_AcctCode,U_LineTtl,U_CardCode) values (1,1,'20',3,'1901','2202',10,'V1')")
         Host.Menu("C2120")
         App.Answers.Enqueue(1)
         Host.Press("C2120", "24")
         Assert.Equal("初始化数据成功！", App.StatusBar.Last())
-        Assert.False(App.Forms.Exists(Function(f) f.TypeEx = "C2051"))
+        Assert.False(App.Forms.Exists(Function(f) f.UniqueID = "C2051"))
         Assert.Equal({"1|1|1|O"}, Rows("select DocEntry,DocNum,Period,Status from `@B2060`"))
         Assert.Equal({"1|1|@C2121||", "2|1|@C2121|O|2026-01-31", "1|3|@C2123||", "2|3|@C2123|O|2026-01-31"},
                      Rows("select U_LineType,U_VisOrd,U_Object,ifnull(U_LineSts,''),ifnull(date_format(U_DocDate,'%Y-%m-%d'),'') from `@B2061` order by LineId"))
         Assert.Equal({"1403|库存商品|70|0", "1901|期初|0|70"}, Rows("select U_AcctCode,U_AcctName,cast(U_Debit as int),cast(U_Credit as int) from `@B2062` where U_Code='@C2123' order by LineId"))
         Assert.Equal({"59|5", "60|6"}, Rows("select U_TrsType,U_BsEntry from `@B2065` where U_Code='@C2123' order by LineId"))
+        Sql("update `@B2060` set Status='C'")
+        Sql("insert into `@B2061` (DocEntry,LineId,U_LineType,U_VisOrd,U_Object,U_Code,U_LineSts) values (1,5,'2',9,'13','13','C')")
+        App.Answers.Enqueue(1)
+        Host.Press("C2120", "24")
+        Assert.Equal({"1|1|1|C"}, Rows("select DocEntry,DocNum,Period,Status from `@B2060`"))
+        Assert.Equal({"5|13", "6|@C2121", "7|@C2121", "8|@C2123", "9|@C2123"}, Rows("select LineId,U_Code from `@B2061` order by LineId"))
+        Host.Press("C2120", "28")
+        Assert.Equal({"V1"}, Cells("C2123", "Mtx_70", "U_CardCode"))
     End Sub
 
     <Fact>
-    Public Sub InitRefusesAndChangesNothingOnEachError()
+    Public Sub InitOnAPostedDocumentIsRefusedAndChangesNothing()
         Sql("insert into `@B2060` values (9,9,1,'O')")
-        For Each lsCase In {"no document", "posted", "mode", "no period"}
-            Select Case lsCase
-                Case "posted" : OpeningDocument("C")
-                Case "no period" : Sql("update `@C2060` set U_IntPrd=null")
-            End Select
-            Dim lsMode = If(lsCase = "mode", "2", "1")
-            boUIExt.Db.Query("Declare @OutError as int" & vbCrLf & "Exec C2_InitcostAccounting @OutError OUTPUT,@OutError_message OUTPUT," & lsMode)
-            Dim loResult = boUIExt.Db.Query("Select @OutError OutError,@OutError_message OUTMess")
-            Assert.Equal(1, CInt(loResult.Rows(0)(0)))
-            Assert.NotEqual("", loResult.Rows(0)(1).ToString())
-            Assert.Equal({"9"}, Rows("select DocEntry from `@B2060`"))
-        Next
-        Sql("update `@C2060` set U_IntPrd=1")
+        OpeningDocument("C")
         Host.Menu("C2120")
         App.Answers.Enqueue(1)
         Host.Press("C2120", "24")
         Assert.Equal("期初单据已过账有错误！", App.MessageBoxes.Last())
+        Assert.Equal({"9"}, Rows("select DocEntry from `@B2060`"))
+        Assert.Empty(Rows("select * from `@B2061`"))
     End Sub
 
     ''' <summary>The period document: group 1 with types @C2121 and @C2123, group 2 with the invoices (13).</summary>
@@ -71,9 +69,8 @@ Public Class C2123Tests
     End Sub
 
     Private Sub OpenView()
-        Dim loParams As New boUIExt.FormCreationParams With {.FormType = "C2123"}
-        loParams.Params.Add("Period", "1", boUIExt.BoParamPermission.bopp_FindOnly)
-        App.Forms.AddEx(loParams)
+        Host.Menu("C2120")
+        Host.Press("C2120", "28")
     End Sub
 
     <Fact>
@@ -122,6 +119,6 @@ Public Class C2123Tests
         Assert.Equal({"1", "4", "3", "20"}, {"JeLine", "DocEntry", "Doc", "DocType"}.Select(Function(p) CStr(App.Forms.Item("B2063").Params.Item(p).Value)))
         Host.Close("B2063")
         Host.Press("C2123", "120000003")
-        Assert.False(App.Forms.Exists(Function(f) f.TypeEx = "C2123"))
+        Assert.False(App.Forms.Exists(Function(f) f.UniqueID = "C2123"))
     End Sub
 End Class

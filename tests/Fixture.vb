@@ -46,8 +46,8 @@ Partial Public MustInherit Class Fixture
     End Sub
 
     ''' <summary>Rows put straight into the company database, as the user would have them.</summary>
-    Protected Shared Sub Sql(ByVal psSql As String)
-        boUIExt.Db.Exec(psSql)
+    Protected Shared Sub Sql(ByVal psSql As String, ParamArray paValues() As Object)
+        boUIExt.Db.Exec(psSql, paValues)
     End Sub
 
     Protected Function Matrix(ByVal psForm As String, ByVal psItem As String) As boUIExt.Matrix
