@@ -70,7 +70,7 @@ Public Module Db
     ''' @a=NULL, Select @a=expr to Select @a:=expr, Exec p @a OUTPUT,1 to CALL p(@a,1), 0and to 0 and. A new
     ''' statement starts at a line that begins with a statement keyword outside brackets and not after union.
     ''' </summary>
-    Public Function Translate(ByVal psSql As String) As List(Of String)
+    Private Function Translate(ByVal psSql As String) As List(Of String)
         Dim laStmts As New List(Of String)
         Dim lsCur As String = ""
         Dim liDepth As Integer = 0
