@@ -3,7 +3,7 @@ Public Class C2120Tests
     Inherits Fixture
 
     Public Sub New()
-        Sql("insert into OFPR values (1,'2026-01','2026-01-01','2026-01-31','N')")
+        Sql("insert into OFPR values (1,'2026-01-01','2026-01-31','N')")
         Sql("insert into OACT (AcctCode,AcctName) values ('1901','期初'),('1403','库存商品'),('5001','生产成本')")
         Sql("insert into OITB (ItmsGrpCod,ItmsGrpNam,BalInvntAc) values (100,'原料','1403')")
         Sql("insert into OITM (ItemCode,ItemName,ItmsGrpCod,GLMethod) values ('A1','物料A',100,'C')")

@@ -3,7 +3,7 @@ Public Class C2123Tests
     Inherits Fixture
 
     Public Sub New()
-        Sql("insert into OFPR values (1,'2026-01','2026-01-01','2026-01-31','N')")
+        Sql("insert into OFPR values (1,'2026-01-01','2026-01-31','N')")
         Sql("insert into OACT (AcctCode,AcctName,LocManTran) values ('1901','期初','N'),('1403','库存商品','N'),('1122','应收账款','Y'),('6001','收入','N')")
         Sql("insert into `@C2060` (Code,U_IntPrd,U_bginAcct) values ('C2',1,'1901')")
     End Sub
@@ -60,7 +60,7 @@ Public Class C2123Tests
         Sql("insert into `@B2062` (DocEntry,LineId,U_Code,U_AcctCode,U_Debit,U_Credit) values (4,1,'@C2121','1403',100,0),(4,2,'@C2121','1901',0,100),(4,3,'@C2123','1403',5,0)")
         Sql("insert into `@B2065` (DocEntry,LineId,U_Code,U_TrsType,U_BsEntry) values (4,1,'@C2121','20',3),(4,2,'@C2123','59',5)")
         Sql("insert into OINV (DocEntry,DocNum,CardCode,DocDate,TransId) values (1,1,'C1','2026-01-15',10),(2,2,'C1','2026-02-15',11)")
-        Sql("insert into JDT1 values (10,0,'1122','C1',113,0,'D'),(10,1,'6001','C1',0,100,'C'),(10,2,'6001','C1',0,13,'C'),(11,0,'1122','C1',50,0,'D')")
+        Sql("insert into JDT1 values (10,'1122','C1',113,0,'D'),(10,'6001','C1',0,100,'C'),(10,'6001','C1',0,13,'C'),(11,'1122','C1',50,0,'D')")
         Sql("insert into OPDN (DocEntry,DocNum,DocDate) values (1,1,'2026-01-05')")
         Sql("insert into PDN1 (DocEntry,LineNum,ItemCode) values (1,0,'B1'),(1,1,'A1')")
         Sql("insert into OIGE (DocEntry,DocNum,DocDate) values (1,1,'2026-02-05')")

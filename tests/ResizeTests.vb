@@ -9,7 +9,7 @@ Public Class ResizeTests
 
     <Fact>
     Public Sub ResizingLaysOutEachForm()
-        Sql("insert into OFPR values (1,'2026-01','2026-01-01','2026-01-31','N')")
+        Sql("insert into OFPR values (1,'2026-01-01','2026-01-31','N')")
         Sql("insert into `@C2060` (Code,U_IntPrd) values ('C2',1)")
         ' The client stretches the matrix that a form's handler sizes the other items from.
         For Each laForm In {({"C2010", "Mtx_10"}), ({"C2020", ""}), ({"C2060", ""}), ({"C2070", "Mtx_20"}), ({"C2080", "Mtx_20"}), ({"C2120", "Mtx_10"}), ({"C2121", "Mtx_10"})}

@@ -14,8 +14,6 @@ Public Enum BoParamPermission
 End Enum
 
 Public Enum BoStatusBarMessageType
-    smt_None = 0
-    smt_Warning = 1
     smt_Error = 2
     smt_Success = 3
 End Enum
@@ -34,7 +32,6 @@ Public Enum BoEventTypes
 End Enum
 
 Public Class ItemEvent
-    Public Property FormUID As String
     Public Property ItemUID As String
     Public Property ColUID As String = ""
     Public Property Row As Integer
@@ -55,17 +52,11 @@ End Class
 
 Public Class BusinessObjectInfo
     Public Property BeforeAction As Boolean
-    Public Property ActionSuccess As Boolean
 End Class
 
 ''' <summary>A menu entry of the client; On_Click fires before and after its action.</summary>
 Public Class MenuItem
-    Public ReadOnly UID As String
     Public Event On_Click(ByVal pVal As MenuEvent, ByRef BubbleEvent As Boolean)
-
-    Friend Sub New(ByVal psUid As String)
-        UID = psUid
-    End Sub
 
     Friend Function Fire(ByVal pbBefore As Boolean) As Boolean
         Dim lbBubble = True
@@ -163,7 +154,7 @@ Public Class Application
         Menus(psFormType) = psCaption
     End Sub
 
-    Public Sub SetStatusBarMessage(ByVal psText As String, Optional ByVal piSeconds As Integer = 0, Optional ByVal pbError As Boolean = True)
+    Public Sub SetStatusBarMessage(ByVal psText As String)
         StatusBar.Add(psText)
         Host.Print("status: " & psText)
     End Sub

@@ -106,7 +106,6 @@ Public Class BusinessObject
                     If Header.GetValue("DocNum", 0) = "" Then Header.SetValue("DocNum", 0, lsKey)
                     If Header.GetValue("Status", 0) = "" Then Header.SetValue("Status", 0, "O")
                 End If
-                If pbNew AndAlso Header.Fields.ContainsKey("Name") AndAlso Header.GetValue("Name", 0) = "" Then Header.SetValue("Name", 0, lsKey)
                 If Not pbNew Then Db.Exec("DELETE FROM `" & Header.TableName & "` WHERE `" & Key & "`=@p0", lsKey)
                 Header.InsertRow(0)
                 For Each loLine In Lines
@@ -150,7 +149,6 @@ End Class
 
 Public Class Form
     Public ReadOnly UniqueID As String
-    Public ReadOnly TypeEx As String
     Public ReadOnly Params As FormParams
     Public ReadOnly DataSources As New FormDataSources
     Public Property Title As String
@@ -169,7 +167,6 @@ Public Class Form
     Friend Sub New(ByVal poApp As Application, ByVal psUid As String, ByVal poParams As FormCreationParams)
         App = poApp
         UniqueID = psUid
-        TypeEx = poParams.FormType
         Params = poParams.Params
     End Sub
 
@@ -251,7 +248,7 @@ Public Class Form
     End Property
 
     Public Function LinkSystemMenu(ByVal psMenu As String) As MenuItem
-        If Not LinkedMenus.ContainsKey(psMenu) Then LinkedMenus(psMenu) = New MenuItem(psMenu)
+        If Not LinkedMenus.ContainsKey(psMenu) Then LinkedMenus(psMenu) = New MenuItem
         Return LinkedMenus(psMenu)
     End Function
 
@@ -291,7 +288,7 @@ Public Class Form
 
     Friend Function FireData(ByVal psEvent As String, ByVal pbBefore As Boolean) As Boolean
         If Ext Is Nothing Then Return True
-        Dim loInfo As New BusinessObjectInfo With {.BeforeAction = pbBefore, .ActionSuccess = Not pbBefore}
+        Dim loInfo As New BusinessObjectInfo With {.BeforeAction = pbBefore}
         Dim lbBubble = True
         Select Case psEvent
             Case "Add" : Ext.FireAdd(loInfo, lbBubble)
@@ -404,6 +401,6 @@ Public Class FormExt
 
     Protected Sub SetStatusBarMessage(ByVal psId As String, ByVal psText As String, Optional ByVal poUnused As Object = Nothing, Optional ByVal piSeconds As Integer = 0,
                                       Optional ByVal peType As BoStatusBarMessageType = BoStatusBarMessageType.smt_Error)
-        MyApplication.SetStatusBarMessage(psText, piSeconds, peType = BoStatusBarMessageType.smt_Error)
+        MyApplication.SetStatusBarMessage(psText)
     End Sub
 End Class

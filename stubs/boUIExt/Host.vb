@@ -29,7 +29,7 @@ Public Class Host
     End Function
 
     Private Function Ev(ByVal poItem As Item, ByVal peType As BoEventTypes, ByVal pbBefore As Boolean, Optional ByVal psCol As String = "", Optional ByVal piRow As Integer = 0) As ItemEvent
-        Return New ItemEvent With {.FormUID = poItem.Form.UniqueID, .ItemUID = poItem.UniqueID, .EventType = peType, .BeforeAction = pbBefore,
+        Return New ItemEvent With {.ItemUID = poItem.UniqueID, .EventType = peType, .BeforeAction = pbBefore,
                                    .ColUID = psCol, .Row = piRow, .ActionSuccess = Not pbBefore, .ItemChanged = True}
     End Function
 
@@ -141,7 +141,7 @@ Public Class Host
         Dim loChosen As New DataTable(lsCfl)
         loChosen.Load(Db.Exec("SELECT * FROM `" & laList.Item1 & "` WHERE `" & laList.Item2 & "`=@p0", psKey))
         If loChosen.IsEmpty Then Throw New ArgumentException("no " & psKey & " in " & laList.Item1)
-        Dim loEvent As New ChooseFromListEvent With {.FormUID = psForm, .ItemUID = psItem, .ColUID = psCol, .Row = piRow,
+        Dim loEvent As New ChooseFromListEvent With {.ItemUID = psItem, .ColUID = psCol, .Row = piRow,
                                                      .EventType = BoEventTypes.et_CHOOSE_FROM_LIST, .BeforeAction = True, .SelectedObjects = loChosen}
         If Not loMtx.Fire(loEvent) Then Return
         loEvent.BeforeAction = False : loEvent.ActionSuccess = True
@@ -170,10 +170,10 @@ Public Class Host
         loForm.Width = piWidth : loForm.Height = piHeight
         If loForm.Ext Is Nothing Then Return
         Dim lbBubble = True
-        Dim loEvent As New ItemEvent With {.FormUID = psForm, .EventType = BoEventTypes.et_FORM_RESIZE, .BeforeAction = True}
+        Dim loEvent As New ItemEvent With {.EventType = BoEventTypes.et_FORM_RESIZE, .BeforeAction = True}
         loForm.Ext.FireResize(loEvent, lbBubble)
         If Not lbBubble Then Return
-        loEvent = New ItemEvent With {.FormUID = psForm, .EventType = BoEventTypes.et_FORM_RESIZE, .ActionSuccess = True}
+        loEvent = New ItemEvent With {.EventType = BoEventTypes.et_FORM_RESIZE, .ActionSuccess = True}
         loForm.Ext.FireResize(loEvent, lbBubble)
     End Sub
 

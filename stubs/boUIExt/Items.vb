@@ -21,7 +21,6 @@ Public Enum BoColumnSumType
 End Enum
 
 Public Enum BoMatrixSelect
-    ms_None = 0
     ms_Single = 1
     ms_Auto = 2
     ROW = 3
@@ -194,7 +193,7 @@ Public Class Column
     Public ReadOnly ColumnSetting As New ColumnSetting
     Public Property Visible As Boolean = True
     Public Property Editable As Boolean = True
-    Friend [Alias], Cfl, CflField, Type As String
+    Friend [Alias], Cfl, CflField As String
 
     Friend Sub New(ByVal poDef As XElement)
         UniqueID = poDef.@uid
@@ -202,7 +201,7 @@ Public Class Column
         Visible = poDef.@visible <> "false"
         Editable = poDef.@editable <> "false"
         [Alias] = If(poDef.@alias, UniqueID)
-        Cfl = poDef.@cfl : CflField = poDef.@cflfield : Type = poDef.@type
+        Cfl = poDef.@cfl : CflField = poDef.@cflfield
     End Sub
 End Class
 
