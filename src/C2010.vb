@@ -370,7 +370,7 @@ Public NotInheritable Class C2010
 
         Dim liRowCount As Integer
 
-        If pVal.BeforeAction = False And pVal.ItemChanged = False Then
+        If pVal.BeforeAction = True Then
 
 
             lsOcrCode = pVal.SelectedObjects.GetValue("OcrCode", 0)

@@ -144,13 +144,13 @@ Public Class Host
         Dim loEvent As New ChooseFromListEvent With {.ItemUID = psItem, .ColUID = psCol, .Row = piRow,
                                                      .EventType = BoEventTypes.et_CHOOSE_FROM_LIST, .BeforeAction = True, .SelectedObjects = loChosen}
         If Not loMtx.Fire(loEvent) Then Return
-        loEvent.BeforeAction = False : loEvent.ActionSuccess = True
-        If Not loMtx.Fire(loEvent) Then Return
         For Each loCol In loMtx.Columns.Where(Function(c) c.Cfl = lsCfl)
-            loMtx.SetCell(loCol.UniqueID, piRow, Values.ToText(loChosen.GetValue(loCol.CflField, 0)))
+            Dim lsValue = Values.ToText(loChosen.GetValue(loCol.CflField, 0))
+            If loMtx.GetValue(loCol.UniqueID, piRow) <> lsValue Then loEvent.ItemChanged = True
+            loMtx.SetCell(loCol.UniqueID, piRow, lsValue)
         Next
         Edited(loForm)
-        loEvent.ItemChanged = True
+        loEvent.BeforeAction = False : loEvent.ActionSuccess = True
         loMtx.Fire(loEvent)
         Validate(loItem, psCol, piRow)
     End Sub
