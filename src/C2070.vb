@@ -105,6 +105,7 @@ Public NotInheritable Class C2070
         Dim iLineID As Integer
         Dim strFac As String
         Dim strVal As String
+        ioMtx_10.FlushToDataSource()
         For i As Integer = 0 To ioDtDtl.Rows.Count - 1
             Integer.TryParse(ioDtDtl.GetValue("LineId", i), iLineID)
             strFac = "U_Factor" & Convert.ToString(iLineID)

@@ -308,7 +308,7 @@ Public Class Form
                 Return BusinessObject.GetByKey(lsKey)
             Case BoFormMode.fm_ADD_MODE, BoFormMode.fm_UPDATE_MODE
                 Dim lbNew = Mode = BoFormMode.fm_ADD_MODE AndAlso BusinessObject.Kind <> "rows"
-                For Each loMtx In Matrices().Where(Function(m) m.Pending)
+                For Each loMtx In Matrices().Where(Function(m) m.Pending AndAlso m.Ds IsNot Nothing)
                     loMtx.FlushToDataSource()
                 Next
                 Dim loRaise = If(lbNew, "Add", "Update")
