@@ -623,9 +623,11 @@ Public NotInheritable Class C2121
             ioDtCheck.SetValue("U_Message", lsU_Message)
             liLineId = liLineId + 1
 
+            ' Accounts of cost type '3' (overhead) that no [@C2012] expense account row collects
+            ' from are flagged with status "3" as well.
             lsSQL = "Select t10.AcctCode,t10.AcctName from OACT t10" & vbCrLf _
-                 & "where not exists(Select 'A' from [@C2010] t120 where t10.AcctCode=t120.U_WipAcct" & vbCrLf _
-                 & ") and t10.U_C2_Type='2'"
+                 & "where not exists(Select 'A' from [@C2012] t120 where t10.AcctCode=t120.U_AcctCode" & vbCrLf _
+                 & ") and t10.U_C2_Type='3'"
             ioDtTemp.ExecuteQuery(lsSQL)
 
             lsGLType = "10" '1：基础设置

@@ -10,7 +10,8 @@ Public Class C2121Tests
 
     <Fact>
     Public Sub CheckListsAccountsAndOneSummaryRowPerCheck()
-        Sql("insert into OACT values ('1405','原材料','N','1'),('5001','生产成本','N','2'),('6601','销售费用','N',null)")
+        Sql("insert into OACT values ('1405','原材料','N','1'),('5001','生产成本','N','2'),('5101','制造费用','N','3'),('5102','折旧','N','3'),('6601','销售费用','N',null)")
+        Sql("insert into `@C2012` (Code,LineId,U_AcctCode) values ('E1',1,'5102')")
         Sql("insert into `@B2010` values ('B2','B2','1','1','1','','1')")
         Sql("insert into `@C2060` (Code,U_IntPrd,U_DistMtd,U_UnOutAct,U_DimCode) values ('C2',1,'1','5001','1')")
         Sql("insert into OWHS (WhsCode,WhsName) values ('01','总仓'),('02','分仓')")
@@ -18,9 +19,10 @@ Public Class C2121Tests
         Sql("insert into `@C2010` (Code,U_WipAcct) values ('E1','5001')")
         Host.Menu("C2121")
         Host.Press("C2121", "20")
-        Assert.Equal({"1405", "5001"}, Cells("C2121", "Mtx_10", "AcctCode"))
+        Assert.Equal({"1405", "5001", "5101", "5102"}, Cells("C2121", "Mtx_10", "AcctCode"))
         Assert.Equal({"1", "2", "3", "4", "5"}, Cells("C2121", "Mtx_20", "LineId"))
-        Assert.Equal({"2", "1", "2", "1", "1"}, Cells("C2121", "Mtx_20", "U_Status"))
+        Assert.Equal({"2", "1", "2", "1", "3"}, Cells("C2121", "Mtx_20", "U_Status"))
+        Assert.Equal("科目5101,没有设置成本要素！", Cells("C2121", "Mtx_20", "U_Message")(4))
         Assert.Equal("发出商品记账依据,字段为空！", Cells("C2121", "Mtx_20", "U_Message")(0))
         Assert.Equal("仓库02,没有包含在成本组中，请设置！", Cells("C2121", "Mtx_20", "U_Message")(2))
         Sql("update `@C2060` set U_IntPrd=null")
