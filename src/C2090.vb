@@ -40,7 +40,7 @@ Public NotInheritable Class C2090
                 ioDs_C2090.Query(cFC)
                 ioDs_C2091.Query(cFC)
             Else
-                If Me.MyForm.Mode <> BoFormMode.fm_OK_MODE Then
+                If Me.MyForm.Mode <> BoFormMode.fm_ADD_MODE Then
                     Me.MyForm.Mode = BoFormMode.fm_ADD_MODE
                 End If
                 ' Seeds LineIds 1 to 5. These must match the Factor1 to Factor5 columns named from

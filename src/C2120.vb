@@ -1174,9 +1174,9 @@ and isnull(t10.U_C2_InitType,'5')='4' and t11.BaseType =202"
             ClickOK()
             ibCheckSetUpType = False
             ' Same check as for posting: still being in update mode means the save did not go
-            ' through, so the confirm flag on the screen is set to "N".
+            ' through, so the confirm flag on the screen is flipped back to the stored value.
             If MyForm.Mode = BoFormMode.fm_UPDATE_MODE Then
-                iodbds_C2120.SetValue("U_Confirm", "N")
+                iodbds_C2120.SetValue("U_Confirm", If(ioChxConf.Checked, "N", "Y"))
             End If
         End If
     End Sub
