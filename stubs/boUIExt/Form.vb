@@ -266,15 +266,16 @@ Public Class Form
         Return loItem
     End Function
 
-    Friend Iterator Function Matrices() As IEnumerable(Of Matrix)
+    ''' <summary>The matrices bound to the business object's tables.</summary>
+    Private Iterator Function ObjectMatrices() As IEnumerable(Of Matrix)
         For Each loItem In ItemList
-            If TypeOf loItem.Specific Is Matrix Then Yield CType(loItem.Specific, Matrix)
+            Dim loMtx = TryCast(loItem.Specific, Matrix)
+            If loMtx IsNot Nothing AndAlso loMtx.Ds IsNot Nothing AndAlso (loMtx.Ds Is BusinessObject.Header OrElse BusinessObject.Lines.Contains(loMtx.Ds)) Then Yield loMtx
         Next
     End Function
 
-    ''' <summary>Reloads the matrices bound to the business object's tables.</summary>
     Friend Sub LoadMatrices()
-        For Each loMtx In Matrices().Where(Function(m) m.Ds IsNot Nothing AndAlso (m.Ds Is BusinessObject.Header OrElse BusinessObject.Lines.Contains(m.Ds)))
+        For Each loMtx In ObjectMatrices()
             loMtx.LoadFromDataSource()
         Next
     End Sub
@@ -308,7 +309,7 @@ Public Class Form
                 Return BusinessObject.GetByKey(lsKey)
             Case BoFormMode.fm_ADD_MODE, BoFormMode.fm_UPDATE_MODE
                 Dim lbNew = Mode = BoFormMode.fm_ADD_MODE AndAlso BusinessObject.Kind <> "rows"
-                For Each loMtx In Matrices().Where(Function(m) m.Pending AndAlso m.Ds IsNot Nothing)
+                For Each loMtx In ObjectMatrices().Where(Function(m) m.Pending)
                     loMtx.FlushToDataSource()
                 Next
                 Dim loRaise = If(lbNew, "Add", "Update")
