@@ -21,7 +21,7 @@ Public NotInheritable Class C2060
     Private ibMessage As Boolean
 
 
-    Private Sub C2020_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
+    Private Sub C2060_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
         If Not BeforeAction Then
             ioRec_01 = GetItemSpecific("13")
             ioBtn_OK = GetItemSpecific("1")
@@ -89,7 +89,7 @@ Public NotInheritable Class C2060
     ''' Same layout as the query form, but with a 100 px bottom margin and the text box 8 px below
     ''' Fld1.
     ''' </summary>
-    Private Sub C2020_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Resize
+    Private Sub C2060_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Resize
         If Not pVal.BeforeAction Then
             ioRec_01.Item.Width = MyForm.Width - 30
             ioRec_01.Item.Height = MyForm.Height - 100

@@ -17,7 +17,7 @@ Public NotInheritable Class C2070
     Private ioDtDtl As DataTable
 
 
-    Private Sub C2020_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
+    Private Sub C2070_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
         If Not BeforeAction Then
             ioRec_01 = GetItemSpecific("13")
 
@@ -62,7 +62,7 @@ Public NotInheritable Class C2070
         End If
     End Sub
 
-    Private Sub C2020_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Resize
+    Private Sub C2070_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Resize
         If Not pVal.BeforeAction Then
 
             ' The rectangle wraps the matrix with 20 px to spare on each axis.

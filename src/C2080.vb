@@ -12,7 +12,7 @@ Public NotInheritable Class C2080
     Private ioDt_Exec As DataTable
 
 
-    Private Sub C2020_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
+    Private Sub C2080_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
         If (Not BeforeAction) Then
             ioRec_01 = Me.GetItemSpecific("13")
             ioBtn_OK = Me.GetItemSpecific("1")
@@ -82,7 +82,7 @@ Public NotInheritable Class C2080
         End If
     End Sub
 
-    Private Sub C2020_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Resize
+    Private Sub C2080_On_Form_Resize(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Resize
         If pVal.BeforeAction Then
             Return
         End If

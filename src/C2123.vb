@@ -30,7 +30,7 @@ Public NotInheritable Class C2123
     ''' </summary>
     Private iiSelectRow As Integer = -1
 
-    Private Sub C2054_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
+    Private Sub C2123_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles Me.On_Form_Create
         If Not BeforeAction Then
             ioMtx_10 = GetItemSpecific("Mtx_10")
             ioMtx_10.AutoSelectRow = True
