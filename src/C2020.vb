@@ -7,7 +7,7 @@ Public NotInheritable Class C2020
     Inherits FormExt
 
     Private ioRec_01 As Rectangle
-    Private WithEvents ioMtx_10 As Matrix
+    Private WithEvents ioMtx_20 As Matrix
 
     Private WithEvents ioMenu_New As MenuItem
 
@@ -24,10 +24,10 @@ Public NotInheritable Class C2020
     Private Sub C2020_On_Form_Create(ByVal BeforeAction As Boolean, ByVal CreationParam As FormCreationParams, ByRef BubbleEvent As Boolean) Handles MyBase.On_Form_Create
         If Not BeforeAction Then
             ioRec_01 = GetItemSpecific("13")
-            ioMtx_10 = GetItemSpecific("Mtx_20")
-            ioMtx_10.AutoSelectRow = True
-            ioMtx_10.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20 = GetItemSpecific("Mtx_20")
+            ioMtx_20.AutoSelectRow = True
+            ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
+            ioMtx_20.LoadFromDataSource()
             iodbds_C2020 = MyForm.DataSources.DBDataSources.Item("@C2020")
             ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
             ioUds_ShowType = MyForm.DataSources.UserDataSources.Item("ShowType")
@@ -52,7 +52,7 @@ Public NotInheritable Class C2020
     Private Sub ioMenu_New_On_Click(ByVal pVal As MenuEvent, ByRef BubbleEvent As Boolean) Handles ioMenu_New.On_Click
 
         If Not pVal.BeforeAction Then
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20.LoadFromDataSource()
         End If
     End Sub
 
@@ -74,23 +74,23 @@ Public NotInheritable Class C2020
             ioEdtGetSQL.Item.Width = iWid - 140
 
 
-            ioMtx_10.Item.Width = 120
-            ioMtx_10.Item.Left = ioEdtGetSQL.Item.Left + ioEdtGetSQL.Item.Width + 5
-            ioMtx_10.Item.Top = ioEdtGetSQL.Item.Top
-            ioMtx_10.Item.Height = ioEdtGetSQL.Item.Height
-            ioMtx_10.AutoResizeColumns()
+            ioMtx_20.Item.Width = 120
+            ioMtx_20.Item.Left = ioEdtGetSQL.Item.Left + ioEdtGetSQL.Item.Width + 5
+            ioMtx_20.Item.Top = ioEdtGetSQL.Item.Top
+            ioMtx_20.Item.Height = ioEdtGetSQL.Item.Height
+            ioMtx_20.AutoResizeColumns()
 
         End If
     End Sub
 
-    Private Sub ioMtx_10_On_DoubleClick(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioMtx_10.On_DoubleClick
+    Private Sub ioMtx_20_On_DoubleClick(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioMtx_20.On_DoubleClick
         If Not pVal.BeforeAction Then
 
             ' Row 0 is the title row and is ignored. The Code value goes to the clipboard and is
             ' pasted with Ctrl+V into the item that has focus, replacing the user's clipboard.
             ' Clipboard.SetText rejects an empty string, so empty cells are skipped.
             If pVal.Row <> 0 Then
-                Dim ioEdt As EditText = TryCast(ioMtx_10.GetCellSpecific("Code", pVal.Row), EditText)
+                Dim ioEdt As EditText = TryCast(ioMtx_20.GetCellSpecific("Code", pVal.Row), EditText)
                 Dim strTxt = ioEdt.Value
                 If Not String.IsNullOrEmpty(strTxt) Then
                     System.Windows.Forms.Clipboard.SetText(strTxt)

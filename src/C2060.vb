@@ -8,7 +8,7 @@ Public NotInheritable Class C2060
     ''' Keeps one settings record with Code "C2"; the form creates it on first open.
     ''' </summary>
     Private ioRec_01 As Rectangle
-    Private WithEvents ioMtx_10 As Matrix
+    Private WithEvents ioMtx_20 As Matrix
 
     Private WithEvents ioMenu_New As MenuItem
     Private WithEvents ioEdtSQLTxt As EditText
@@ -25,9 +25,9 @@ Public NotInheritable Class C2060
         If Not BeforeAction Then
             ioRec_01 = GetItemSpecific("13")
             ioBtn_OK = GetItemSpecific("1")
-            ioMtx_10 = GetItemSpecific("Mtx_20")
-            ioMtx_10.AutoSelectRow = True
-            ioMtx_10.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
+            ioMtx_20 = GetItemSpecific("Mtx_20")
+            ioMtx_20.AutoSelectRow = True
+            ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
 
             ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
             ioEdtSQLTxt = GetItemSpecific("SQLTxt")
@@ -68,7 +68,7 @@ Public NotInheritable Class C2060
 
             End If
 
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20.LoadFromDataSource()
             GetItemSpecific("Fld1").SetPane(1, True)
             GetItemSpecific("Fld2").SetPane(2, True)
             GetItemSpecific("Fld1").Select()
@@ -81,7 +81,7 @@ Public NotInheritable Class C2060
     Private Sub ioMenu_New_On_Click(ByVal pVal As MenuEvent, ByRef BubbleEvent As Boolean) Handles ioMenu_New.On_Click
 
         If Not pVal.BeforeAction Then
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20.LoadFromDataSource()
         End If
     End Sub
 
@@ -100,22 +100,22 @@ Public NotInheritable Class C2060
             ioEdtSQLTxt.Item.Top = ioItem.Top + ioItem.Height + 8
             ioEdtSQLTxt.Item.Height = ioRec_01.Item.Height - 30
             ioEdtSQLTxt.Item.Width = iWid - 140
-            ioMtx_10.Item.Width = 120
-            ioMtx_10.Item.Left = ioEdtSQLTxt.Item.Left + ioEdtSQLTxt.Item.Width + 5
-            ioMtx_10.Item.Top = ioEdtSQLTxt.Item.Top
-            ioMtx_10.Item.Height = ioEdtSQLTxt.Item.Height
-            ioMtx_10.AutoResizeColumns()
+            ioMtx_20.Item.Width = 120
+            ioMtx_20.Item.Left = ioEdtSQLTxt.Item.Left + ioEdtSQLTxt.Item.Width + 5
+            ioMtx_20.Item.Top = ioEdtSQLTxt.Item.Top
+            ioMtx_20.Item.Height = ioEdtSQLTxt.Item.Height
+            ioMtx_20.AutoResizeColumns()
 
         End If
     End Sub
 
-    Private Sub ioMtx_10_On_DoubleClick(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioMtx_10.On_DoubleClick
+    Private Sub ioMtx_20_On_DoubleClick(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioMtx_20.On_DoubleClick
         If Not pVal.BeforeAction Then
 
             ' Row 0 is the title row. Empty cells are skipped because Clipboard.SetText rejects an
             ' empty string. The paste replaces the user's clipboard.
             If pVal.Row <> 0 Then
-                Dim ioEdt As EditText = TryCast(ioMtx_10.GetCellSpecific("Code", pVal.Row), EditText)
+                Dim ioEdt As EditText = TryCast(ioMtx_20.GetCellSpecific("Code", pVal.Row), EditText)
                 Dim strTxt = ioEdt.Value
                 If Not String.IsNullOrEmpty(strTxt) Then
                     System.Windows.Forms.Clipboard.SetText(strTxt)

@@ -5,7 +5,7 @@ Imports boUIExt
 Public NotInheritable Class C2070
     Inherits FormExt
     Private ioRec_01 As Rectangle
-    Private WithEvents ioMtx_10 As Matrix
+    Private WithEvents ioMtx_20 As Matrix
 
     Private WithEvents ioMenu_New As MenuItem
 
@@ -22,9 +22,9 @@ Public NotInheritable Class C2070
             ioRec_01 = GetItemSpecific("13")
 
             ioBtn_OK = GetItemSpecific("1")
-            ioMtx_10 = GetItemSpecific("Mtx_20")
-            ioMtx_10.AutoSelectRow = True
-            ioMtx_10.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
+            ioMtx_20 = GetItemSpecific("Mtx_20")
+            ioMtx_20.AutoSelectRow = True
+            ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
 
             ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
 
@@ -33,7 +33,7 @@ Public NotInheritable Class C2070
             ioDs_C2070 = MyForm.DataSources.DBDataSources.Item("@C2070")
 
 
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20.LoadFromDataSource()
 
             GetItemSpecific("Fld1").SetPane(1, True)
             GetItemSpecific("Fld2").SetPane(2, True)
@@ -58,7 +58,7 @@ Public NotInheritable Class C2070
             Dim strXML As String = ioDt_Exec.SerializeAsXML(BoDataTableXmlSelect.dxs_DataOnly)
             ioDtDtl.LoadSerializedXML(BoDataTableXmlSelect.dxs_DataOnly, strXML)
 
-            ioMtx_10.LoadFromDataSource()
+            ioMtx_20.LoadFromDataSource()
         End If
     End Sub
 
@@ -66,8 +66,8 @@ Public NotInheritable Class C2070
         If Not pVal.BeforeAction Then
 
             ' The rectangle wraps the matrix with 20 px to spare on each axis.
-            ioRec_01.Item.Width = ioMtx_10.Item.Width + 20
-            ioRec_01.Item.Height = ioMtx_10.Item.Height + 20
+            ioRec_01.Item.Width = ioMtx_20.Item.Width + 20
+            ioRec_01.Item.Height = ioMtx_20.Item.Height + 20
         End If
     End Sub
 
@@ -91,9 +91,9 @@ Public NotInheritable Class C2070
             ' Matrix lines are 1-based and table rows are 0-based. GetLineData first pulls the
             ' shown line into the current row, then the changed row is pushed back.
             ioDtDtl.Rows.Offset = i
-            ioMtx_10.GetLineData(i + 1)
+            ioMtx_20.GetLineData(i + 1)
             ioDtDtl.SetValue("U_Active", strVal)
-            ioMtx_10.SetLineData(i + 1)
+            ioMtx_20.SetLineData(i + 1)
         Next
     End Sub
 
@@ -105,7 +105,7 @@ Public NotInheritable Class C2070
         Dim iLineID As Integer
         Dim strFac As String
         Dim strVal As String
-        ioMtx_10.FlushToDataSource()
+        ioMtx_20.FlushToDataSource()
         For i As Integer = 0 To ioDtDtl.Rows.Count - 1
             Integer.TryParse(ioDtDtl.GetValue("LineId", i), iLineID)
             strFac = "U_Factor" & Convert.ToString(iLineID)

@@ -5,7 +5,7 @@ Public NotInheritable Class C2080
 
 
     Private ioRec_01 As Rectangle
-    Private WithEvents ioMtx_10 As Matrix
+    Private WithEvents ioMtx_20 As Matrix
     Private WithEvents ioMenu_New As MenuItem
     Private ioBtn_OK As Button
     Private ioDs_C2080 As DBDataSource
@@ -16,10 +16,10 @@ Public NotInheritable Class C2080
         If (Not BeforeAction) Then
             ioRec_01 = Me.GetItemSpecific("13")
             ioBtn_OK = Me.GetItemSpecific("1")
-            ioMtx_10 = Me.GetItemSpecific("Mtx_20")
-            ioMtx_10.AutoSelectRow = True
-            ioMtx_10.SetSelectionModeEx(BoMatrixSelect.ms_Auto, False)
-            ioMtx_10.SetAutoAddRow("Code", True)
+            ioMtx_20 = Me.GetItemSpecific("Mtx_20")
+            ioMtx_20.AutoSelectRow = True
+            ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Auto, False)
+            ioMtx_20.SetAutoAddRow("Code", True)
             ioMenu_New = Me.MyForm.LinkSystemMenu(1282)
             ioDt_Exec = Me.MyForm.DataSources.DataTables.Add("TempSQL")
             ioDs_C2080 = Me.MyForm.DataSources.DBDataSources.Item("@C2080")
@@ -60,7 +60,7 @@ Public NotInheritable Class C2080
                     strCol = "Factor" + strLineId
                     ' A LineId with no matching column throws here, and the rows after it are not
                     ' applied.
-                    ioCol = ioMtx_10.Columns.Item(strCol)
+                    ioCol = ioMtx_20.Columns.Item(strCol)
                     ioCol.TitleObject.Caption = strName
                     ' Only "Y" shows the column. Any other value, including empty, hides it.
                     If strActive = "Y" Then
@@ -87,8 +87,8 @@ Public NotInheritable Class C2080
             Return
         End If
         ' Keeps a 20-unit margin around the grid, so a grid 600 wide gives a frame 620 wide.
-        ioRec_01.Item.Width = ioMtx_10.Item.Width + 20
-        ioRec_01.Item.Height = ioMtx_10.Item.Height + 20
+        ioRec_01.Item.Width = ioMtx_20.Item.Width + 20
+        ioRec_01.Item.Height = ioMtx_20.Item.Height + 20
     End Sub
 
 End Class
