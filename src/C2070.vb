@@ -76,7 +76,7 @@ Public NotInheritable Class C2070
     ''' reads U_Factor3. A LineId that does not parse gives U_Factor0, and an empty field counts as
     ''' "N".
     ''' </summary>
-    Private Sub LoadGM()
+    Private Sub LoadFactor()
         Dim iLineID As Integer
         Dim strFac As String
         Dim strVal As String
@@ -98,8 +98,8 @@ Public NotInheritable Class C2070
     End Sub
 
     ''' <summary>
-    ''' The reverse of LoadGM. It runs before add and update so the header fields are set before the
-    ''' record is written. Fields with no row in DTL keep their value.
+    ''' The reverse of LoadFactor. It runs before add and update so the header fields are set before
+    ''' the record is written. Fields with no row in DTL keep their value.
     ''' </summary>
     Private Sub SaveFactor()
         Dim iLineID As Integer
@@ -127,7 +127,7 @@ Public NotInheritable Class C2070
 
     Private Sub C2070_On_FormData_Load(ByVal pVal As BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
         If Not pVal.BeforeAction Then
-            LoadGM()
+            LoadFactor()
         Else
 
         End If

@@ -26,13 +26,13 @@ Public NotInheritable Class C2080
             Me.GetItemSpecific("Fld1").SetPane(1, True)
             Me.GetItemSpecific("Fld2").SetPane(2, True)
             Me.GetItemSpecific("Fld1").Select()
-            ' FillODIM must run before InitODIM, because InitODIM reads the rows that FillODIM
+            ' FillFactor must run before InitFactor, because InitFactor reads the rows that FillFactor
             ' loads into ioDt_Exec.
-            FillODIM()
-            InitODIM()
+            FillFactor()
+            InitFactor()
         End If
     End Sub
-    Private Sub FillODIM()
+    Private Sub FillFactor()
         Try
             Dim strSQL As String = " Select LineId,U_Active,U_Name  from [@C2091] "
             ioDt_Exec.ExecuteQuery(strSQL)
@@ -41,7 +41,7 @@ Public NotInheritable Class C2080
             Me.MyApplication.SetStatusBarMessage(ex.ToString)
         End Try
     End Sub
-    Private Sub InitODIM()
+    Private Sub InitFactor()
         Try
             ' If there are no factor rows, every column keeps the caption and visibility set in
             ' the form design.
