@@ -23,85 +23,85 @@ Public NotInheritable Class C2122
             ' ItemName, U_Name, U_Status, U_Message and U_Type columns.
             ioNetDt = MyForm.Params.Item("NetDt").Value
 
-            Dim ioCol_U_Currency = ioMtx_10.Columns.Item("AcctCode")
-            Dim ioCol_U_DdName = ioMtx_10.Columns.Item("AcctName")
-            Dim ioCol_U_Dd = ioMtx_10.Columns.Item("ItemCode")
-            Dim ioCol_U_Dz = ioMtx_10.Columns.Item("ItemName")
+            Dim ioCol_AcctCode = ioMtx_10.Columns.Item("AcctCode")
+            Dim ioCol_AcctName = ioMtx_10.Columns.Item("AcctName")
+            Dim ioCol_ItemCode = ioMtx_10.Columns.Item("ItemCode")
+            Dim ioCol_ItemName = ioMtx_10.Columns.Item("ItemName")
             ' Only kind 6 shows the item columns. A kind outside 1 to 10 keeps the captions and
             ' visibility from the form's own layout.
             Select Case isType
                 Case "1"
-                    ioCol_U_Currency.TitleObject.Caption = "基础设置代码"
-                    ioCol_U_DdName.TitleObject.Caption = "基础设置名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "基础设置代码"
+                    ioCol_AcctName.TitleObject.Caption = "基础设置名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "2"
-                    ioCol_U_Currency.TitleObject.Caption = "基础设置代码"
-                    ioCol_U_DdName.TitleObject.Caption = "基础设置名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "基础设置代码"
+                    ioCol_AcctName.TitleObject.Caption = "基础设置名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "3"
-                    ioCol_U_Currency.TitleObject.Caption = "仓库代码"
-                    ioCol_U_DdName.TitleObject.Caption = "仓库名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "仓库代码"
+                    ioCol_AcctName.TitleObject.Caption = "仓库名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "4"
-                    ioCol_U_Currency.TitleObject.Caption = "物料组代码"
-                    ioCol_U_DdName.TitleObject.Caption = "物料组名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "物料组代码"
+                    ioCol_AcctName.TitleObject.Caption = "物料组名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "5"
-                    ioCol_U_Currency.TitleObject.Caption = "仓库代码"
-                    ioCol_U_DdName.TitleObject.Caption = "仓库名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "仓库代码"
+                    ioCol_AcctName.TitleObject.Caption = "仓库名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "6"
-                    ioCol_U_Currency.TitleObject.Caption = "仓库代码"
-                    ioCol_U_DdName.TitleObject.Caption = "仓库名称"
-                    ioCol_U_Dd.TitleObject.Caption = "物料代码"
-                    ioCol_U_Dz.TitleObject.Caption = "物料名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = True
-                    ioCol_U_Dz.Visible = True
+                    ioCol_AcctCode.TitleObject.Caption = "仓库代码"
+                    ioCol_AcctName.TitleObject.Caption = "仓库名称"
+                    ioCol_ItemCode.TitleObject.Caption = "物料代码"
+                    ioCol_ItemName.TitleObject.Caption = "物料名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = True
+                    ioCol_ItemName.Visible = True
                 Case "7"
-                    ioCol_U_Currency.TitleObject.Caption = "客户组代码"
-                    ioCol_U_DdName.TitleObject.Caption = "客户组名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "客户组代码"
+                    ioCol_AcctName.TitleObject.Caption = "客户组名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "8"
-                    ioCol_U_Currency.TitleObject.Caption = "客户代码"
-                    ioCol_U_DdName.TitleObject.Caption = "客户名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "客户代码"
+                    ioCol_AcctName.TitleObject.Caption = "客户名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "9"
-                    ioCol_U_Currency.TitleObject.Caption = "科目代码"
-                    ioCol_U_DdName.TitleObject.Caption = "科目名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "科目代码"
+                    ioCol_AcctName.TitleObject.Caption = "科目名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
                 Case "10"
-                    ioCol_U_Currency.TitleObject.Caption = "科目代码"
-                    ioCol_U_DdName.TitleObject.Caption = "科目名称"
-                    ioCol_U_Currency.Visible = True
-                    ioCol_U_DdName.Visible = True
-                    ioCol_U_Dd.Visible = False
-                    ioCol_U_Dz.Visible = False
+                    ioCol_AcctCode.TitleObject.Caption = "科目代码"
+                    ioCol_AcctName.TitleObject.Caption = "科目名称"
+                    ioCol_AcctCode.Visible = True
+                    ioCol_AcctName.Visible = True
+                    ioCol_ItemCode.Visible = False
+                    ioCol_ItemName.Visible = False
             End Select
             LoadDt()
         End If

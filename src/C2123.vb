@@ -10,10 +10,9 @@ Public NotInheritable Class C2123
     Inherits FormExt
 
     Private WithEvents ioMtx_10 As Matrix
-    Private WithEvents ioBtn_GoBank As Button, ioBtn_OK As Button
+    Private WithEvents ioBtn_Close As Button, ioBtn_OK As Button
 
-    Private ioDs_C2054 As DBDataSource
-    Private ioTempSQL, ioDt, ioDocTypeDt, ioJeDt, ioJeDtDoc As DataTable
+    Private ioTempSQL, ioDocTypeDt, ioJeDt, ioJeDtDoc As DataTable
     Private WithEvents ioMtx_20 As Matrix
     Private WithEvents ioMtx_70 As Matrix
     Private WithEvents ioGrid_10 As Grid
@@ -61,7 +60,7 @@ Public NotInheritable Class C2123
             ioMtx_20.Columns.Item("Debit").ColumnSetting.SumType = BoColumnSumType.bst_Auto
             ioMtx_20.Columns.Item("Credit").ColumnSetting.SumType = BoColumnSumType.bst_Auto
 
-            ioBtn_GoBank = GetItemSpecific("120000003")
+            ioBtn_Close = GetItemSpecific("120000003")
             ioBtn_OK = GetItemSpecific("1")
             ioMtx_10.LoadFromDataSource()
             ' This must run after the data sources, the grid and both matrices are assigned,
@@ -87,7 +86,7 @@ Public NotInheritable Class C2123
     ''' <summary>
     ''' This button only closes the screen and saves nothing.
     ''' </summary>
-    Private Sub ioBtn_GoBank_On_Pressed(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioBtn_GoBank.On_Pressed
+    Private Sub ioBtn_Close_On_Pressed(ByVal FormUID As String, ByVal pVal As ItemEvent, ByRef BubbleEvent As Boolean) Handles ioBtn_Close.On_Pressed
         If Not pVal.BeforeAction Then
             MyForm.Close()
         End If
