@@ -105,8 +105,8 @@ Public NotInheritable Class C2121
             Dim lsU_Name As String
             Dim lsU_Status As String
             Dim lsU_Message As String
-            Dim lsWArea As String
-            Dim lsOUAV As String '发出商品记账依据
+            Dim lsValue As String
+            Dim lsShpByCd As String '发出商品记账依据
 
             ioNetDt.Rows.Clear()
             liLineId = 1
@@ -134,42 +134,43 @@ Public NotInheritable Class C2121
                 lsU_Message = ""
 
 
-                lsWArea = ioDtTemp.GetValue("U_InvtMtd", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
+                lsValue = ioDtTemp.GetValue("U_InvtMtd", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
                 ' Each empty field appends its label and a comma. For example, two empty fields
                 ' give "库存计价方法,应付暂估记账模式,字段为空！".
-                If String.IsNullOrEmpty(lsWArea) Then
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "库存计价方法,"
                     lsU_Status = "2"
                 End If
 
-                lsWArea = ioDtTemp.GetValue("U_APMode", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_APMode", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "应付暂估记账模式,"
                     lsU_Status = "2"
                 End If
-                lsWArea = ioDtTemp.GetValue("U_UseShpAt", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_UseShpAt", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "发出商品记账模式,"
                     lsU_Status = "2"
                 End If
-                lsWArea = ioDtTemp.GetValue("U_ShpByCd", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_ShpByCd", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "发出商品记账依据,"
                     lsU_Status = "2"
                 End If
 
-                ' lsOUAV keeps the trimmed U_ShpByCd value and decides the customer checks further
-                ' down. If the B2 row is missing, lsOUAV is never assigned and stays Nothing.
+                ' lsShpByCd keeps the trimmed U_ShpByCd value and decides the customer checks
+                ' further down. If the B2 row is missing, lsShpByCd is never assigned and stays
+                ' Nothing.
                 ' Nothing compares unequal to "2" and "3", so both customer checks are then
                 ' skipped.
-                lsOUAV = lsWArea
-                lsWArea = ioDtTemp.GetValue("U_CostCfg", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsShpByCd = lsValue
+                lsValue = ioDtTemp.GetValue("U_CostCfg", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "无基于关系销售退货成本确认方法,"
                     lsU_Status = "2"
                 End If
@@ -247,28 +248,28 @@ Public NotInheritable Class C2121
                 lsU_Message = ""
 
 
-                lsWArea = ioDtTemp.GetValue("U_IntPrd", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_IntPrd", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "初始化期间,"
                     lsU_Status = "2"
                 End If
 
-                lsWArea = ioDtTemp.GetValue("U_DistMtd", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_DistMtd", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "完工产品和在产品成本的分配方法,"
                     lsU_Status = "2"
                 End If
-                lsWArea = ioDtTemp.GetValue("U_UnOutAct", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_UnOutAct", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "不能转出在产品科目,"
                     lsU_Status = "2"
                 End If
-                lsWArea = ioDtTemp.GetValue("U_DimCode", 0)
-                If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                If String.IsNullOrEmpty(lsWArea) Then
+                lsValue = ioDtTemp.GetValue("U_DimCode", 0)
+                If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                If String.IsNullOrEmpty(lsValue) Then
                     lsU_Message = lsU_Message + "成本中心,"
                     lsU_Status = "2"
                 End If
@@ -343,9 +344,9 @@ Public NotInheritable Class C2121
                 lsU_Status = "2"
                 lsU_Message = "仓库"
                 For i As Integer = 0 To ioDtTemp.Rows.Count - 1
-                    lsWArea = ioDtTemp.GetValue("WhsCode", i)
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsU_Message = lsU_Message + lsWArea + ","
+                    lsValue = ioDtTemp.GetValue("WhsCode", i)
+                    If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                    If Not String.IsNullOrEmpty(lsValue) Then lsU_Message = lsU_Message + lsValue + ","
 
                     lsAcctCode = ioDtTemp.GetValue("WhsCode", i)
                     lsAcctName = ioDtTemp.GetValue("WhsName", i)
@@ -405,7 +406,7 @@ Public NotInheritable Class C2121
             Dim larrGroup As ArrayList
             larrGroup = New ArrayList
             '检查客户组（客户模式）
-            If lsOUAV = "2" Or lsOUAV = "3" Then
+            If lsShpByCd = "2" Or lsShpByCd = "3" Then
                 lsSQL = "Select GroupCode,GroupName,U_B2_ShpType ShpType,U_B2_ZgActCd ZgActCd from OCRG where GroupType='C'"
                 ioDtTemp.ExecuteQuery(lsSQL)
                 If Not ioDtTemp.IsRowEmpty(0) Then
@@ -418,17 +419,17 @@ Public NotInheritable Class C2121
                     lsU_Name = "客户组设置检查"
 
                     For i As Integer = 0 To ioDtTemp.Rows.Count - 1
-                        ' In this loop lsWArea holds the per-row status and lsAcctCode the per-row
+                        ' In this loop lsValue holds the per-row status and lsAcctCode the per-row
                         ' message shown in the detail dialog. lsU_Status becomes "2" on the first
                         ' failing row and stays "2" for the summary row.
-                        lsWArea = "1"
+                        lsValue = "1"
                         lsAcctCode = "成功"
                         lsShpType = ioDtTemp.GetValue("ShpType", i)
                         lsCardCode = ioDtTemp.GetValue("GroupCode", i)
                         lsCardName = ioDtTemp.GetValue("GroupName", i)
                         If Not String.IsNullOrEmpty(lsShpType) Then lsShpType = lsShpType.Trim()
                         If String.IsNullOrEmpty(lsShpType) Then
-                            lsWArea = "2"
+                            lsValue = "2"
                             lsU_Status = "2"
                             lsAcctCode = "发出商品记账模式不能为空！"
                             ' larrGroup lists each failing code only once in the summary message,
@@ -448,7 +449,7 @@ Public NotInheritable Class C2121
                             lsShpType = ioDtTemp.GetValue("ZgActCd", i)
                             If Not String.IsNullOrEmpty(lsShpType) Then lsShpType = lsShpType.Trim()
                             If String.IsNullOrEmpty(lsShpType) Then
-                                lsWArea = "2"
+                                lsValue = "2"
                                 lsU_Status = "2"
                                 lsAcctCode = "暂估科目不能为空！"
                                 If Not larrGroup.Contains(lsCardCode) Then
@@ -460,7 +461,7 @@ Public NotInheritable Class C2121
 
                         oRow = ioNetDt.NewRow()
                         oRow.Item("U_Type") = lsGLType
-                        oRow.Item("U_Status") = lsWArea
+                        oRow.Item("U_Status") = lsValue
                         oRow.Item("AcctCode") = lsCardCode
                         oRow.Item("AcctName") = lsCardName
                         oRow.Item("ItemCode") = lsCardCode
@@ -489,7 +490,7 @@ Public NotInheritable Class C2121
                 End If
             End If
 
-            If lsOUAV = "3" Then
+            If lsShpByCd = "3" Then
                 ' The list is cleared so that customer codes are not matched against customer
                 ' group codes gathered in the loop above.
                 larrGroup.Clear()
@@ -505,10 +506,10 @@ Public NotInheritable Class C2121
                     lsU_Name = "客户主数据设置检查"
 
                     For i As Integer = 0 To ioDtTemp.Rows.Count - 1
-                        ' As in the customer group loop, lsWArea is the row status and lsAcctCode
+                        ' As in the customer group loop, lsValue is the row status and lsAcctCode
                         ' the row message. The summary status turns "2" on any failure and is
                         ' never reset to "1".
-                        lsWArea = "1"
+                        lsValue = "1"
                         lsAcctCode = "成功"
 
                         lsShpType = ioDtTemp.GetValue("ShpType", i)
@@ -516,7 +517,7 @@ Public NotInheritable Class C2121
                         lsCardName = ioDtTemp.GetValue("CardName", i)
                         If Not String.IsNullOrEmpty(lsShpType) Then lsShpType = lsShpType.Trim()
                         If String.IsNullOrEmpty(lsShpType) Then
-                            lsWArea = "2"
+                            lsValue = "2"
                             lsU_Status = "2"
                             lsAcctCode = "发出商品记账模式不能为空！"
                             If Not larrGroup.Contains(lsCardCode) Then
@@ -529,7 +530,7 @@ Public NotInheritable Class C2121
                             lsShpType = ioDtTemp.GetValue("ZgActCd", i)
                             If Not String.IsNullOrEmpty(lsShpType) Then lsShpType = lsShpType.Trim()
                             If String.IsNullOrEmpty(lsShpType) Then
-                                lsWArea = "2"
+                                lsValue = "2"
                                 lsU_Status = "2"
                                 lsAcctCode = "暂估科目不能为空！"
 
@@ -542,7 +543,7 @@ Public NotInheritable Class C2121
 
                         oRow = ioNetDt.NewRow()
                         oRow.Item("U_Type") = lsGLType
-                        oRow.Item("U_Status") = lsWArea
+                        oRow.Item("U_Status") = lsValue
                         oRow.Item("AcctCode") = lsCardCode
                         oRow.Item("AcctName") = lsCardName
                         oRow.Item("ItemCode") = lsCardCode
@@ -589,9 +590,9 @@ Public NotInheritable Class C2121
                 lsU_Status = "3"
                 lsU_Message = "科目"
                 For i As Integer = 0 To ioDtTemp.Rows.Count - 1
-                    lsWArea = ioDtTemp.GetValue("AcctCode", i)
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsU_Message = lsU_Message + lsWArea + ","
+                    lsValue = ioDtTemp.GetValue("AcctCode", i)
+                    If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                    If Not String.IsNullOrEmpty(lsValue) Then lsU_Message = lsU_Message + lsValue + ","
 
                     lsAcctCode = ioDtTemp.GetValue("AcctCode", i)
                     lsAcctName = ioDtTemp.GetValue("AcctName", i)
@@ -640,9 +641,9 @@ Public NotInheritable Class C2121
                 lsU_Status = "3"
                 lsU_Message = "科目"
                 For i As Integer = 0 To ioDtTemp.Rows.Count - 1
-                    lsWArea = ioDtTemp.GetValue("AcctCode", i)
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsWArea = lsWArea.Trim()
-                    If Not String.IsNullOrEmpty(lsWArea) Then lsU_Message = lsU_Message + lsWArea + ","
+                    lsValue = ioDtTemp.GetValue("AcctCode", i)
+                    If Not String.IsNullOrEmpty(lsValue) Then lsValue = lsValue.Trim()
+                    If Not String.IsNullOrEmpty(lsValue) Then lsU_Message = lsU_Message + lsValue + ","
 
                     lsAcctCode = ioDtTemp.GetValue("AcctCode", i)
                     lsAcctName = ioDtTemp.GetValue("AcctName", i)
@@ -687,19 +688,19 @@ Public NotInheritable Class C2121
     End Sub
 
     ''' <summary>
-    ''' cmGLMethod
+    ''' 检查物料组、仓库或物料的科目设置
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub CheckAcctCode(ByVal lsObjType As String, ByRef liLineId As Integer)
         Try
             Dim lsSQL As String
-            Dim lsGLType As String
+            Dim lsSummary As String
             Dim lsItemCode As String
             Dim lsItemName As String
             Dim lsU_Name As String
             Dim lsU_Status As String
             Dim lsU_Message As String
-            Dim lsWArea As String
+            Dim lsLineStatus As String
             Dim lsWhsCode As String
             Dim lsWhsName As String
             Dim lsAcctVal As String
@@ -711,13 +712,13 @@ Public NotInheritable Class C2121
                           & ",SaleCostAc,t10.RevenuesAc,ARCMAct,BalInvntAc,WipAcct,ExpensesAc" & vbCrLf _
                           & "from OITB t10"
                     lsU_Name = "检查物料组科目设置"
-                    lsGLType = "物料组"
+                    lsSummary = "物料组"
                 Case "5"
                     lsSQL = "Select t10.WhsCode ItemCode,t10.WhsName ItemName,t10.WhsCode,t10.WhsName,TransferAc,PriceDifAc,PriceDifAc,APCMAct,StkInTnAct" & vbCrLf _
                           & ",SaleCostAc,t10.RevenuesAc,ARCMAct,BalInvntAc,WipAcct,ExpensesAc" & vbCrLf _
                           & "from OWHS t10"
                     lsU_Name = "检查仓库科目设置"
-                    lsGLType = "仓库"
+                    lsSummary = "仓库"
                 Case "6"
                     ' For types 4 and 5 the code and name are selected twice under both aliases,
                     ' so one row layout serves all three types. Here a row is one item in one
@@ -730,7 +731,7 @@ Public NotInheritable Class C2121
                           & "inner join OWHS t12 on t10.WhsCode=t12.WhsCode" & vbCrLf _
                           & "where t11.GLMethod ='L'"
                     lsU_Name = "检查物料级别科目设置"
-                    lsGLType = "物料"
+                    lsSummary = "物料"
                 Case Else
                     ' Any other type returns before a query runs, so no summary row is written for
                     ' it.
@@ -748,23 +749,23 @@ Public NotInheritable Class C2121
                 lsWhsCode = ioDtTemp.GetValue("WhsCode", i)
                 lsWhsName = ioDtTemp.GetValue("WhsName", i)
 
-                ' lsWArea is this row's status and lsU_Message lists every empty account, for
+                ' lsLineStatus is this row's status and lsU_Message lists every empty account, for
                 ' example "分配科目,库存科目,". lsU_Status is the overall result and becomes "2" once any
                 ' row fails.
-                lsWArea = "1"
+                lsLineStatus = "1"
                 lsU_Message = ""
 
                 lsAcctVal = ioDtTemp.GetValue("TransferAc", i)
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "分配科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        ' lsGLType starts as the label and collects each failing code once. For
+                        ' lsSummary starts as the label and collects each failing code once. For
                         ' example, groups 101 and 102 with gaps give "物料组101,102,有错误！" in the
                         ' summary row.
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -773,10 +774,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "价格差异科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -785,10 +786,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "采购贷方科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -797,10 +798,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "在途库存科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
 
@@ -810,10 +811,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "销货成本科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -822,10 +823,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "销货收入科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -834,10 +835,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "销售贷方科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -846,10 +847,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "库存科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -858,10 +859,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "在制品库存科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -870,10 +871,10 @@ Public NotInheritable Class C2121
                 If Not String.IsNullOrEmpty(lsAcctVal) Then lsAcctVal = lsAcctVal.Trim()
                 If String.IsNullOrEmpty(lsAcctVal) Then
                     lsU_Message = lsU_Message + "费用科目,"
-                    lsWArea = "2"
+                    lsLineStatus = "2"
                     lsU_Status = "2"
                     If Not larrCode.Contains(lsItemCode) Then
-                        lsGLType = lsGLType + lsItemCode + ","
+                        lsSummary = lsSummary + lsItemCode + ","
                         larrCode.Add(lsItemCode)
                     End If
                 End If
@@ -882,7 +883,7 @@ Public NotInheritable Class C2121
                 Dim oRow As DataRow
                 oRow = ioNetDt.NewRow()
                 oRow.Item("U_Type") = lsObjType
-                oRow.Item("U_Status") = lsWArea
+                oRow.Item("U_Status") = lsLineStatus
                 ' The AcctCode column holds the warehouse code and ItemCode holds the group,
                 ' warehouse or item code. For types 4 and 5 the two are the same.
                 oRow.Item("AcctCode") = lsWhsCode
@@ -903,12 +904,12 @@ Public NotInheritable Class C2121
             ioDtCheck.SetValue("U_Name", lsU_Name)
             ioDtCheck.SetValue("U_Status", lsU_Status)
             If lsU_Status = "1" Then
-                lsGLType = "检查成功！"
+                lsSummary = "检查成功！"
             Else
-                lsGLType = lsGLType + "有错误！"
+                lsSummary = lsSummary + "有错误！"
             End If
 
-            ioDtCheck.SetValue("U_Message", lsGLType)
+            ioDtCheck.SetValue("U_Message", lsSummary)
             liLineId = liLineId + 1
         Catch ex As Exception
             MyApplication.SetStatusBarMessage(ex.ToString)
