@@ -106,24 +106,24 @@ Public NotInheritable Class C2120
             ioMtx_60.Columns.Item("LineTtl").ColumnSetting.SumType = BoColumnSumType.BST_Sum
 
             Dim lsSql As String
-            Dim liIntPrd, liIntName, lsDocDate, liStatus As String
+            Dim lsIntPrd, lsIntName, lsDocDate, lsStatus As String
             ' The opening period and the opening account come from the single [@C2060] row with
             ' Code 'C2'. The period's end date in OFPR becomes the document date.
             lsSql = "Select U_IntPrd,U_IntName,t11.T_RefDate,t10.U_bginAcct,t10.U_bginAcN,t11.PeriodStat From [@C2060] t10
 inner join OFPR t11 on t10.U_IntPrd=t11.AbsEntry
 where t10.Code='C2'"
             ioDtTemp.ExecuteQuery(lsSql)
-            liIntPrd = "" : liIntName = "" : liStatus = ""
+            lsIntPrd = "" : lsIntName = "" : lsStatus = ""
             If ioDtTemp.IsRowEmpty(0) = False Then
-                liIntPrd = ioDtTemp.GetValue("U_IntPrd", 0)
-                liIntName = ioDtTemp.GetValue("U_IntName", 0)
+                lsIntPrd = ioDtTemp.GetValue("U_IntPrd", 0)
+                lsIntName = ioDtTemp.GetValue("U_IntName", 0)
                 lsDocDate = CDate(ioDtTemp.GetValue("T_RefDate", 0)).ToString("yyyyMMdd")
                 isbginAcct = ioDtTemp.GetValue("U_bginAcct", 0)
                 isbginAcN = ioDtTemp.GetValue("U_bginAcN", 0)
-                liStatus = ioDtTemp.GetValue("PeriodStat", 0)
+                lsStatus = ioDtTemp.GetValue("PeriodStat", 0)
             End If
             ' Without an opening period no data can be loaded, so form creation is cancelled.
-            If String.IsNullOrEmpty(liIntPrd) Then
+            If String.IsNullOrEmpty(lsIntPrd) Then
                 SetStatusBarMessage("P1030005", "期初期间没有设置！")
                 BubbleEvent = False : Exit Sub
             End If
@@ -134,19 +134,19 @@ where t10.Code='C2'"
             ' is clicked to add it. Otherwise the first DocEntry is loaded and its period
             ' refreshed from the setup.
             If ioDtTemp.IsRowEmpty(0) Then
-                iodbds_C2120.SetValue("U_IntPrd", liIntPrd)
-                iodbds_C2120.SetValue("U_IntName", liIntName)
+                iodbds_C2120.SetValue("U_IntPrd", lsIntPrd)
+                iodbds_C2120.SetValue("U_IntName", lsIntName)
                 iodbds_C2120.SetValue("U_DocDate", lsDocDate)
                 ioBtn_OK.Item.Click(BoCellClickType.ct_Regular)
             Else
                 Dim liTmp As Integer
                 Integer.TryParse(ioDtTemp.GetValue("DocEntry", 0), liTmp)
                 MyForm.BusinessObject.GetByKey(Convert.ToString(liTmp))
-                iodbds_C2120.SetValue("U_IntPrd", liIntPrd)
-                iodbds_C2120.SetValue("U_IntName", liIntName)
+                iodbds_C2120.SetValue("U_IntPrd", lsIntPrd)
+                iodbds_C2120.SetValue("U_IntName", lsIntName)
             End If
             ' Shows the OFPR status of the opening period.
-            MyForm.DataSources.UserDataSources.Item("Status").ValueEx = liStatus
+            MyForm.DataSources.UserDataSources.Item("Status").ValueEx = lsStatus
 
             Dim ldKey(0) As System.Data.DataColumn
             ' One row per production order. WoEntry is the primary key, so an order can appear
@@ -191,51 +191,51 @@ where t10.Code='C2'"
             ' Reads the ODIM rows that FillODIM left in ioDtTemp. Any other query on ioDtTemp in
             ' between would replace them.
             If ioDtTemp.IsRowEmpty(0) = False Then
-                Dim liDimCode, liActive, liDesc, lsColUID, lsTitle, lsColOcr, lsColOcrN As String
-                Dim liOcrCode, liOcrName As Column
+                Dim lsDimCode, lsActive, lsDesc, lsColUID, lsTitle, lsColOcr, lsColOcrN As String
+                Dim loOcrCode, loOcrName As Column
                 For i = 0 To ioDtTemp.Rows.Count - 1
-                    liDimCode = ioDtTemp.GetValue("DimCode", i) : liActive = ioDtTemp.GetValue("DimActive", i)
-                    liDesc = ioDtTemp.GetValue("DimDesc", i)
+                    lsDimCode = ioDtTemp.GetValue("DimCode", i) : lsActive = ioDtTemp.GetValue("DimActive", i)
+                    lsDesc = ioDtTemp.GetValue("DimDesc", i)
                     ' Column UIDs follow the pattern "OcrCode"/"OcrName" plus DimCode, so every
                     ' matrix needs a pair of columns for each dimension code in ODIM. A missing
                     ' column throws and ends the loop through the Catch below. ioMtx_40 and
                     ' ioMtx_60 are not touched.
-                    lsColOcr = "OcrCode" & liDimCode : lsColOcrN = "OcrName" & liDimCode
-                    liOcrCode = ioMtx_10.Columns.Item(lsColOcr) : liOcrName = ioMtx_10.Columns.Item(lsColOcrN)
-                    lsTitle = liDesc & "ID"
-                    liOcrCode.TitleObject.Caption = lsTitle
-                    liOcrName.TitleObject.Caption = liDesc
-                    If liActive = "Y" Then
-                        liOcrCode.Visible = True : liOcrName.Visible = True
+                    lsColOcr = "OcrCode" & lsDimCode : lsColOcrN = "OcrName" & lsDimCode
+                    loOcrCode = ioMtx_10.Columns.Item(lsColOcr) : loOcrName = ioMtx_10.Columns.Item(lsColOcrN)
+                    lsTitle = lsDesc & "ID"
+                    loOcrCode.TitleObject.Caption = lsTitle
+                    loOcrName.TitleObject.Caption = lsDesc
+                    If lsActive = "Y" Then
+                        loOcrCode.Visible = True : loOcrName.Visible = True
                     Else
-                        liOcrCode.Visible = False : liOcrName.Visible = False
+                        loOcrCode.Visible = False : loOcrName.Visible = False
                     End If
 
-                    liOcrCode = ioMtx_20.Columns.Item(lsColOcr) : liOcrName = ioMtx_20.Columns.Item(lsColOcrN)
-                    liOcrCode.TitleObject.Caption = lsTitle
-                    liOcrName.TitleObject.Caption = liDesc
-                    If liActive = "Y" Then
-                        liOcrCode.Visible = True : liOcrName.Visible = True
+                    loOcrCode = ioMtx_20.Columns.Item(lsColOcr) : loOcrName = ioMtx_20.Columns.Item(lsColOcrN)
+                    loOcrCode.TitleObject.Caption = lsTitle
+                    loOcrName.TitleObject.Caption = lsDesc
+                    If lsActive = "Y" Then
+                        loOcrCode.Visible = True : loOcrName.Visible = True
                     Else
-                        liOcrCode.Visible = False : liOcrName.Visible = False
+                        loOcrCode.Visible = False : loOcrName.Visible = False
                     End If
 
-                    liOcrCode = ioMtx_30.Columns.Item(lsColOcr) : liOcrName = ioMtx_30.Columns.Item(lsColOcrN)
-                    liOcrCode.TitleObject.Caption = lsTitle
-                    liOcrName.TitleObject.Caption = liDesc
-                    If liActive = "Y" Then
-                        liOcrCode.Visible = True : liOcrName.Visible = True
+                    loOcrCode = ioMtx_30.Columns.Item(lsColOcr) : loOcrName = ioMtx_30.Columns.Item(lsColOcrN)
+                    loOcrCode.TitleObject.Caption = lsTitle
+                    loOcrName.TitleObject.Caption = lsDesc
+                    If lsActive = "Y" Then
+                        loOcrCode.Visible = True : loOcrName.Visible = True
                     Else
-                        liOcrCode.Visible = False : liOcrName.Visible = False
+                        loOcrCode.Visible = False : loOcrName.Visible = False
                     End If
 
-                    liOcrCode = ioMtx_50.Columns.Item(lsColOcr) : liOcrName = ioMtx_50.Columns.Item(lsColOcrN)
-                    liOcrCode.TitleObject.Caption = lsTitle
-                    liOcrName.TitleObject.Caption = liDesc
-                    If liActive = "Y" Then
-                        liOcrCode.Visible = True : liOcrName.Visible = True
+                    loOcrCode = ioMtx_50.Columns.Item(lsColOcr) : loOcrName = ioMtx_50.Columns.Item(lsColOcrN)
+                    loOcrCode.TitleObject.Caption = lsTitle
+                    loOcrName.TitleObject.Caption = lsDesc
+                    If lsActive = "Y" Then
+                        loOcrCode.Visible = True : loOcrName.Visible = True
                     Else
-                        liOcrCode.Visible = False : liOcrName.Visible = False
+                        loOcrCode.Visible = False : loOcrName.Visible = False
                     End If
                 Next
             End If

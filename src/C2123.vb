@@ -226,29 +226,29 @@ Public NotInheritable Class C2123
         MyForm.Freeze(True)
         Try
             Dim liWidth As Integer
-            Dim lidWidth As Integer
+            Dim liGridWidth As Integer
 
             liWidth = MyForm.Width - 40
             ' "/" yields a Double that is rounded into the Integer. At width 941, 901/3 = 300.33
             ' becomes 300.
-            lidWidth = liWidth / 3
-            ioGrid_10.Item.Width = lidWidth
+            liGridWidth = liWidth / 3
+            ioGrid_10.Item.Width = liGridWidth
 
-            ioMtx_20.Item.Width = lidWidth * 2 - 15
+            ioMtx_20.Item.Width = liGridWidth * 2 - 15
             ioMtx_20.Item.Left = ioGrid_10.Item.Left + ioGrid_10.Item.Width + 15
             ioMtx_70.Item.Width = ioMtx_20.Item.Width
             ioMtx_70.Item.Left = ioMtx_20.Item.Left
 
             Dim loOcrCodeItem = GetItem("OcrCode")
-            Dim lidHeight As Integer
+            Dim liHeight As Integer
 
             ' The height available is the space between the bottom of OcrCode and the top of the
             ' OK button, less 20.
-            lidHeight = ioBtn_OK.Item.Top - loOcrCodeItem.Top - loOcrCodeItem.Height - 20
-            ioGrid_10.Item.Height = lidHeight
+            liHeight = ioBtn_OK.Item.Top - loOcrCodeItem.Top - loOcrCodeItem.Height - 20
+            ioGrid_10.Item.Height = liHeight
             ' The matrices are 25 shorter than the grid. The two sub-tabs line up on their left
             ' edge, with SFld_20 placed directly after SFld_10.
-            ioMtx_20.Item.Height = lidHeight - 25
+            ioMtx_20.Item.Height = liHeight - 25
             ioMtx_70.Item.Height = ioMtx_20.Item.Height
 
             ioSFld_10.Item.Left = ioMtx_20.Item.Left
@@ -587,14 +587,14 @@ Public NotInheritable Class C2123
             Integer.TryParse(ioMtx_70.GetValue("U_JsLine", pVal.Row), liJeLine)
             Integer.TryParse(ioMtx_70.GetValue("U_BsEntry", pVal.Row), liDocEntry)
 
-            Dim liDoc As String = ioMtx_70.GetValue("U_TrsType", pVal.Row)
-            Dim liId As String = iodbds_B2060.GetValue("DocEntry", 0)
+            Dim lsDoc As String = ioMtx_70.GetValue("U_TrsType", pVal.Row)
+            Dim lsId As String = iodbds_B2060.GetValue("DocEntry", 0)
             Dim aoParams As FormCreationParams = MyApplication.CreateObject(BoCreatableObjectType.cot_FormCreationParams)
             aoParams.FormType = "B2063"
             aoParams.Params.Add("JeLine", liJeLine, BoParamPermission.bpp_Update)
-            aoParams.Params.Add("DocEntry", liId, BoParamPermission.bpp_Update)
+            aoParams.Params.Add("DocEntry", lsId, BoParamPermission.bpp_Update)
             aoParams.Params.Add("Doc", liDocEntry, BoParamPermission.bpp_Update)
-            aoParams.Params.Add("DocType", liDoc, BoParamPermission.bpp_Update)
+            aoParams.Params.Add("DocType", lsDoc, BoParamPermission.bpp_Update)
             aoParams.Modal = True
 
             Dim aoFrom = MyApplication.Forms.AddEx(aoParams)
