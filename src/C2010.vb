@@ -123,8 +123,6 @@ Public NotInheritable Class C2010
         If BeforeAction = False Then
             If Mode = BoFormMode.fm_ADD_MODE Then
                 Call RefreshByItemValue()
-            Else
-
             End If
         End If
     End Sub
@@ -390,7 +388,7 @@ Public NotInheritable Class C2010
                         lsOcrCode_1 = ioMtx_30.GetValue("OcrCode", i)
 
                         If lsOcrCode_1 = lsOcrCode Then
-                            SetStatusBarMessage("TI_P1030005", "已存在成本中心！", , 5, 2)
+                            SetStatusBarMessage("TI_P1030005", "已存在成本中心！", , 5, BoStatusBarMessageType.smt_Error)
                             BubbleEvent = False
                             Exit For
                         End If

@@ -29,7 +29,7 @@ Public NotInheritable Class C2020
             ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
             ioMtx_20.LoadFromDataSource()
             iodbds_C2020 = MyForm.DataSources.DBDataSources.Item("@C2020")
-            ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
+            ioMenu_New = MyForm.LinkSystemMenu("1282")
             ioUds_ShowType = MyForm.DataSources.UserDataSources.Item("ShowType")
             ioUds_ShowType.ValueEx = "1"
 
@@ -90,7 +90,7 @@ Public NotInheritable Class C2020
             ' pasted with Ctrl+V into the item that has focus, replacing the user's clipboard.
             ' Clipboard.SetText rejects an empty string, so empty cells are skipped.
             If pVal.Row <> 0 Then
-                Dim ioEdt As EditText = TryCast(ioMtx_20.GetCellSpecific("Code", pVal.Row), EditText)
+                Dim ioEdt As EditText = ioMtx_20.GetCellSpecific("Code", pVal.Row)
                 Dim strTxt = ioEdt.Value
                 If Not String.IsNullOrEmpty(strTxt) Then
                     System.Windows.Forms.Clipboard.SetText(strTxt)
@@ -109,8 +109,6 @@ Public NotInheritable Class C2020
             If Not CheckSQL() Then
                 BubbleEvent = False
             End If
-        Else
-
         End If
     End Sub
 
@@ -118,7 +116,6 @@ Public NotInheritable Class C2020
     ''' Only source "2" (compared after trimming) is checked; any other source passes unchecked.
     ''' </summary>
     Private Function CheckSQL() As Boolean
-        Dim iRet As Boolean = True
         Try
             Dim strTxt As String
             Dim strSrc As String = iodbds_C2020.GetValue("U_Source", 0)
@@ -173,7 +170,7 @@ Public NotInheritable Class C2020
             MyApplication.MessageBox(ex.ToString)
             Return False
         End Try
-        Return iRet
+        Return True
     End Function
 
 
@@ -182,8 +179,6 @@ Public NotInheritable Class C2020
             If Not CheckSQL() Then
                 BubbleEvent = False
             End If
-        Else
-
         End If
     End Sub
 

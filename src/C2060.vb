@@ -29,7 +29,7 @@ Public NotInheritable Class C2060
             ioMtx_20.AutoSelectRow = True
             ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
 
-            ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
+            ioMenu_New = MyForm.LinkSystemMenu("1282")
             ioEdtSQLTxt = GetItemSpecific("SQLTxt")
 
             ioDt_Exec = MyForm.DataSources.DataTables.Add("TempSQL")
@@ -115,7 +115,7 @@ Public NotInheritable Class C2060
             ' Row 0 is the title row. Empty cells are skipped because Clipboard.SetText rejects an
             ' empty string. The paste replaces the user's clipboard.
             If pVal.Row <> 0 Then
-                Dim ioEdt As EditText = TryCast(ioMtx_20.GetCellSpecific("Code", pVal.Row), EditText)
+                Dim ioEdt As EditText = ioMtx_20.GetCellSpecific("Code", pVal.Row)
                 Dim strTxt = ioEdt.Value
                 If Not String.IsNullOrEmpty(strTxt) Then
                     System.Windows.Forms.Clipboard.SetText(strTxt)
@@ -136,13 +136,10 @@ Public NotInheritable Class C2060
                 End If
             End If
 
-        Else
-
         End If
     End Sub
 
     Private Function CheckSQL() As Boolean
-        Dim iRet As Boolean = True
         Try
             Dim strTxt As String
             strTxt = ioDs_C2060.GetValue("U_SQLTxt", 0)
@@ -184,7 +181,7 @@ Public NotInheritable Class C2060
             MyApplication.MessageBox(ex.ToString)
             Return False
         End Try
-        Return iRet
+        Return True
     End Function
 
 

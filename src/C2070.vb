@@ -26,7 +26,7 @@ Public NotInheritable Class C2070
             ioMtx_20.AutoSelectRow = True
             ioMtx_20.SetSelectionModeEx(BoMatrixSelect.ms_Single, False)
 
-            ioMenu_New = MyForm.LinkSystemMenu(CStr(1282))
+            ioMenu_New = MyForm.LinkSystemMenu("1282")
 
             ioDt_Exec = MyForm.DataSources.DataTables.Add("TempSQL")
             ioDtDtl = MyForm.DataSources.DataTables.Item("DTL")
@@ -52,9 +52,9 @@ Public NotInheritable Class C2070
             ' from @C2091, copied as data-only XML, so DTL must have the columns LineId, U_Name
             ' and U_Active.
             ioDtDtl.Rows.Clear()
-            Dim strSQl = "Select LineId,U_Name,U_Active from [@C2091] where U_Active='Y'"
+            Dim strSQL = "Select LineId,U_Name,U_Active from [@C2091] where U_Active='Y'"
 
-            ioDt_Exec.ExecuteQuery(strSQl)
+            ioDt_Exec.ExecuteQuery(strSQL)
             Dim strXML As String = ioDt_Exec.SerializeAsXML(BoDataTableXmlSelect.dxs_DataOnly)
             ioDtDtl.LoadSerializedXML(BoDataTableXmlSelect.dxs_DataOnly, strXML)
 
@@ -120,24 +120,18 @@ Public NotInheritable Class C2070
     Private Sub C2070_On_FormData_Add(ByVal pVal As BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Add
         If pVal.BeforeAction Then
             SaveFactor()
-        Else
-
         End If
     End Sub
 
     Private Sub C2070_On_FormData_Load(ByVal pVal As BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Load
         If Not pVal.BeforeAction Then
             LoadFactor()
-        Else
-
         End If
     End Sub
 
     Private Sub C2070_On_FormData_Update(ByVal pVal As BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles MyBase.On_FormData_Update
         If pVal.BeforeAction Then
             SaveFactor()
-        Else
-
         End If
     End Sub
 

@@ -30,9 +30,9 @@ Public NotInheritable Class C2090
             Dim cFC As Conditions = Me.MyApplication.CreateObject(BoCreatableObjectType.cot_Conditions)
             Dim cF As Condition
             cF = cFC.Add()
-            cF.Alias = ("Code")
+            cF.Alias = "Code"
             cF.Operation = BoConditionOperation.co_EQUAL
-            cF.CondVal = ("C2")
+            cF.CondVal = "C2"
             ' The same Code = "C2" condition filters both the header and its factor lines.
             ioDs_C2090.Query(cFC)
             If ioDs_C2090.Size > 0 Then

@@ -191,7 +191,7 @@ where t10.Code='C2'"
             ' Reads the ODIM rows that FillODIM left in ioDtTemp. Any other query on ioDtTemp in
             ' between would replace them.
             If ioDtTemp.IsRowEmpty(0) = False Then
-                Dim lsDimCode, lsActive, lsDesc, lsColUID, lsTitle, lsColOcr, lsColOcrN As String
+                Dim lsDimCode, lsActive, lsDesc, lsTitle, lsColOcr, lsColOcrN As String
                 Dim loOcrCode, loOcrName As Column
                 For i = 0 To ioDtTemp.Rows.Count - 1
                     lsDimCode = ioDtTemp.GetValue("DimCode", i) : lsActive = ioDtTemp.GetValue("DimActive", i)
@@ -1190,8 +1190,7 @@ and isnull(t10.U_C2_InitType,'5')='4' and t11.BaseType =202"
         loFrmPara.FormType = "C2051" : loFrmPara.Modal = True
         loFrmPara.Params.Add("Title", psTitle, BoParamPermission.bopp_All)
         loFrmPara.Params.Add("Text", psText, BoParamPermission.bopp_All)
-        Dim loForm = MyApplication.Forms.AddEx(loFrmPara)
-        Return loForm
+        Return MyApplication.Forms.AddEx(loFrmPara)
     End Function
     ''' <summary>
     ''' Runs C2_InitcostAccounting in mode 1 to rebuild the stock data, then queries the header data
@@ -1252,7 +1251,7 @@ Select @OutError OutError,@OutError_message OUTMess"
             fcp.FormType = "C2123"
             fcp.Params.Add("Period", lsPer, BoParamPermission.bopp_FindOnly)
             fcp.Modal = True
-            Dim loForm As Form = MyApplication.Forms.AddEx(fcp)
+            MyApplication.Forms.AddEx(fcp)
         End If
     End Sub
 End Class

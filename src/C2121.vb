@@ -988,8 +988,7 @@ Public NotInheritable Class C2121
                 ' table while the dialog is open.
                 loCreFrm.Modal = True
 
-                Dim loDiaFrm As boUIExt.Form
-                loDiaFrm = MyApplication.Forms.AddEx(loCreFrm)
+                MyApplication.Forms.AddEx(loCreFrm)
             End If
         End If
 

@@ -112,13 +112,13 @@ Public NotInheritable Class C2123
                 aoParams.Params.Add("Period", lsPeriod, BoParamPermission.bpp_Update)
                 aoParams.Modal = True
 
-                Dim aoFrom = MyApplication.Forms.AddEx(aoParams)
+                MyApplication.Forms.AddEx(aoParams)
             End If
         End If
     End Sub
 
     Private Sub GetDocTypeDt()
-        Dim lsSQL, lsCode, lsDtXml As String
+        Dim lsSQL As String
 
         Dim aoConds As Conditions = Conditions.GetConditions
         Dim aoCon As Condition = aoConds.Add()
@@ -597,7 +597,7 @@ Public NotInheritable Class C2123
             aoParams.Params.Add("DocType", lsDoc, BoParamPermission.bpp_Update)
             aoParams.Modal = True
 
-            Dim aoFrom = MyApplication.Forms.AddEx(aoParams)
+            MyApplication.Forms.AddEx(aoParams)
 
         End If
     End Sub
