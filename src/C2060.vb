@@ -1,6 +1,6 @@
 Imports boUIExt
 ''' <summary>
-''' 预留料设置
+''' 参数设置
 ''' </summary>
 Public NotInheritable Class C2060
     Inherits FormExt

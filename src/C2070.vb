@@ -1,6 +1,6 @@
 Imports boUIExt
 ''' <summary>
-''' 预留料设置
+''' 约当因子开关
 ''' </summary>
 Public NotInheritable Class C2070
     Inherits FormExt
