@@ -1,4 +1,4 @@
-''' <summary>J1-J6: expense items, by account and by cost center.</summary>
+''' <summary>Expense items, by account and by cost center.</summary>
 Public Class C2010Tests
     Inherits Fixture
 

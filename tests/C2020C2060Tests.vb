@@ -1,4 +1,4 @@
-''' <summary>J7-J10: view structure and settings, their SQL check, paste and update confirmation.</summary>
+''' <summary>View structure and settings, their SQL check, paste and update confirmation.</summary>
 Public Class C2020C2060Tests
     Inherits Fixture
 

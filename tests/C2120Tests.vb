@@ -1,4 +1,4 @@
-''' <summary>J14-J21: the opening costs document, its refresh, expenses, posting, confirm, init and show.</summary>
+''' <summary>The opening costs document, its refresh, expenses, posting, confirm, init and show.</summary>
 Public Class C2120Tests
     Inherits Fixture
 

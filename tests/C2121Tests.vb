@@ -1,4 +1,4 @@
-''' <summary>S1, J22, J23: the start, the setup check and its details; the check rules they rest on.</summary>
+''' <summary>The start, the setup check and its details; the check rules they rest on.</summary>
 Public Class C2121Tests
     Inherits Fixture
 

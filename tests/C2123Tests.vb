@@ -1,4 +1,4 @@
-''' <summary>J20, J24-J26: the init procedure and the period view of its document.</summary>
+''' <summary>The init procedure and the period view of its document.</summary>
 Public Class C2123Tests
     Inherits Fixture
 

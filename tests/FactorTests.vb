@@ -1,4 +1,4 @@
-''' <summary>J11-J13: factor definitions (C2090), switches (C2070) and values (C2080).</summary>
+''' <summary>Factor definitions (C2090), switches (C2070) and values (C2080).</summary>
 Public Class FactorTests
     Inherits Fixture
 

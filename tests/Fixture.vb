@@ -4,7 +4,7 @@
 ''' Each test starts the add-on as Sub Main does, on database c2test made from the two scripts
 ''' (stubs/company.sql, src/C2010.sql) and emptied before the test.
 ''' </summary>
-Partial Public MustInherit Class Fixture
+Public MustInherit Class Fixture
     Private Shared ibCreated As Boolean
     Protected ReadOnly App As boUIExt.Application
     Protected ReadOnly Host As boUIExt.Host
@@ -59,9 +59,7 @@ Partial Public MustInherit Class Fixture
         Dim loMtx = Matrix(psForm, psMatrix)
         Return Enumerable.Range(1, loMtx.VisualRowCount).Select(Function(r) loMtx.GetValue(psCol, r)).ToArray()
     End Function
-End Class
 
-Partial Public MustInherit Class Fixture
     ''' <summary>What an edit, combo or checkbox shows.</summary>
     Protected Function Value(ByVal psForm As String, ByVal psItem As String) As String
         Dim loSpec As Object = App.Forms.Item(psForm).Items(psItem).Specific
@@ -72,9 +70,7 @@ Partial Public MustInherit Class Fixture
     Protected Function Rows(ByVal psSql As String) As String()
         Return boUIExt.Db.Exec(psSql).Rows.Cast(Of System.Data.DataRow).Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) Convert.ToString(v, Globalization.CultureInfo.InvariantCulture)))).ToArray()
     End Function
-End Class
 
-Partial Public MustInherit Class Fixture
     ''' <summary>The cells of one matrix column as plain numbers ("100.000000" is "100").</summary>
     Protected Function Amounts(ByVal psForm As String, ByVal psMatrix As String, ByVal psCol As String) As String()
         Return Cells(psForm, psMatrix, psCol).Select(Function(c) Decimal.Parse(c, Globalization.CultureInfo.InvariantCulture).ToString("0.######", Globalization.CultureInfo.InvariantCulture)).ToArray()

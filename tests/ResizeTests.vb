@@ -1,4 +1,4 @@
-''' <summary>J27: each form's resize handler lays out its items.</summary>
+''' <summary>Each form's resize handler lays out its items.</summary>
 Public Class ResizeTests
     Inherits Fixture
 
