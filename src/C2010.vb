@@ -205,7 +205,7 @@ Public NotInheritable Class C2010
                 ioColAmOcrCode = ioMtx_20.Columns.Item(lsOcrCodeUID)
                 ioColAmOcrName = ioMtx_20.Columns.Item(lsOcrNameUID)
                 ioColAmIsUsed = ioMtx_20.Columns.Item("TrOcr" + lsDimCode)
-                '减项科目
+                '成本中心费用科目
                 ioColLiOcrCode = ioMtx_40.Columns.Item(lsOcrCodeUID)
                 ioColLiOcrName = ioMtx_40.Columns.Item(lsOcrNameUID)
                 ioColLiIsUsed = ioMtx_40.Columns.Item("TrOcr" + lsDimCode)
@@ -706,7 +706,7 @@ Public NotInheritable Class C2010
             If (MyForm.Mode = BoFormMode.fm_ADD_MODE OrElse MyForm.Mode = BoFormMode.fm_UPDATE_MODE) _
                 AndAlso iodbds_C2010.GetValue("U_DstByCC") = "Y" AndAlso iodbds_C2010.GetValue("U_DimCode", 0, 0) <> Nothing Then
                 Dim lsOcrCode As String
-                Dim lsOcrCode_2 As String
+                Dim lsAcctCode As String
                 Dim lsAcctCode_2, lsOcrName_1 As String
                 Dim lsCode_2 As String
                 Dim liRowCount As Integer
@@ -748,22 +748,22 @@ Public NotInheritable Class C2010
                         liRowCount = ioDtDtlAcct.Rows.Count - 1
 
                         For i As Integer = 0 To liRowCount
-                            lsOcrCode_2 = ioDtDtlAcct.GetValue("U_AcctCode", i)
+                            lsAcctCode = ioDtDtlAcct.GetValue("U_AcctCode", i)
 
-                            If String.IsNullOrEmpty(lsOcrCode_2) = False Then
-                                lsOcrCode_2 = lsOcrCode_2.Trim()
+                            If String.IsNullOrEmpty(lsAcctCode) = False Then
+                                lsAcctCode = lsAcctCode.Trim()
                             End If
 
                             ' Rows with a blank account code, such as the empty entry row, are not
                             ' stored.
-                            If String.IsNullOrEmpty(lsOcrCode_2) = False Then
+                            If String.IsNullOrEmpty(lsAcctCode) = False Then
                                 ' Inserting at Size appends a record. Moving Offset to the new
                                 ' last record makes the following SetValue calls write into it.
                                 iodbds_C2012.InsertRecord(iodbds_C2012.Size)
                                 iodbds_C2012.Offset = iodbds_C2012.Size - 1
                                 iodbds_C2012.SetValue("U_OcrCode", lsOcrCode)
                                 iodbds_C2012.SetValue("U_OcrName", lsOcrName_1)
-                                iodbds_C2012.SetValue("U_AcctCode", lsOcrCode_2)
+                                iodbds_C2012.SetValue("U_AcctCode", lsAcctCode)
                                 lsAcctCode_2 = ioDtDtlAcct.GetValue("U_AcctName", i)
                                 iodbds_C2012.SetValue("U_AcctName", lsAcctCode_2)
                                 lsAcctCode_2 = ioDtDtlAcct.GetValue("U_GetBlMd", i)
